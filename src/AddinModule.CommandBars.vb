@@ -190,7 +190,7 @@ ErrHandler:
         Return bRes
     End Function
 
-    Private Sub m_olExplorer_SelectionChange()
+    Private Sub m_olExplorer_SelectionChange() Handles m_olExplorer.SelectionChange
         'Called when the active explorer's selection changes
         On Error Resume Next
 
@@ -375,7 +375,7 @@ ErrHandler:
 
 
     'REPLY EVENTS FOR EACH 'MAPPED' ITEM TYPE
-    Private Sub m_olExplorerMailItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMailItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olExplorerMailItem.Forward
         m_ProcessClickType = "MailItem"
         m_ProcessClickAction = "Forward"
         StartTimer() 'this will allow us to get control
@@ -383,13 +383,13 @@ ErrHandler:
         ' processing run once it exists.
         Cancel = False
     End Sub
-    Private Sub m_olExplorerMailItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMailItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerMailItem.Reply
         m_ProcessClickType = "MailItem"
         m_ProcessClickAction = "Reply"
         StartTimer()
         Cancel = False
     End Sub
-    Private Sub m_olExplorerMailItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMailItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerMailItem.ReplyAll
         m_ProcessClickType = "MailItem"
         m_ProcessClickAction = "ReplyToAll"
         StartTimer()
@@ -397,19 +397,19 @@ ErrHandler:
     End Sub
 
 
-    Private Sub m_olExplorerPostItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerPostItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olExplorerPostItem.Forward
         m_ProcessClickType = "PostItem"
         m_ProcessClickAction = "Forward"
         StartTimer() 'this will allow us to get control
         Cancel = False
     End Sub
-    Private Sub m_olExplorerPostItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerPostItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerPostItem.Reply
         m_ProcessClickType = "PostItem"
         m_ProcessClickAction = "Reply"
         StartTimer()
         Cancel = False
     End Sub
-    Private Sub m_olExplorerPostItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerPostItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerPostItem.ReplyAll
 
         m_ProcessClickType = "PostItem"
         m_ProcessClickAction = "ReplyToAll"
@@ -418,19 +418,19 @@ ErrHandler:
     End Sub
 
 
-    Private Sub m_olExplorerMeetingItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMeetingItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olExplorerMeetingItem.Forward
         m_ProcessClickType = "MeetingItem"
         m_ProcessClickAction = "Forward"
         StartTimer() 'this will allow us to get control
         Cancel = False
     End Sub
-    Private Sub m_olExplorerMeetingItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMeetingItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerMeetingItem.Reply
         m_ProcessClickType = "MeetingItem"
         m_ProcessClickAction = "Reply"
         StartTimer()
         Cancel = False
     End Sub
-    Private Sub m_olExplorerMeetingItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerMeetingItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerMeetingItem.ReplyAll
         m_ProcessClickType = "MeetingItem"
         m_ProcessClickAction = "ReplyToAll"
         StartTimer()
@@ -438,19 +438,19 @@ ErrHandler:
     End Sub
 
 
-    Private Sub m_olExplorerReportItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerReportItem_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olExplorerReportItem.Forward
         m_ProcessClickType = "ReportItem"
         m_ProcessClickAction = "Forward"
         StartTimer() 'this will allow us to get control
         Cancel = False
     End Sub
-    Private Sub m_olExplorerReportItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerReportItem_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerReportItem.Reply
         m_ProcessClickType = "ReportItem"
         m_ProcessClickAction = "Reply"
         StartTimer()
         Cancel = False
     End Sub
-    Private Sub m_olExplorerReportItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olExplorerReportItem_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olExplorerReportItem.ReplyAll
         m_ProcessClickType = "ReportItem"
         m_ProcessClickAction = "ReplyToAll"
         StartTimer()

@@ -45,7 +45,7 @@ Partial Public Class CAttachmentSave
 
             ' The type name is compared with exact strings. Any other item type, such as an
             ' appointment, is left unchanged and is not saved.
-            Dim tmpType As String = GALTAVELUtil.OutlookTypeName(tmpItem)
+            Dim tmpType As String = CYSUtil.OutlookTypeName(tmpItem)
 
             ' Index 0 creates no reply. The open item itself loses its links, and Save writes that
             ' change back to the stored item.

@@ -325,7 +325,7 @@ ErrHandler:
     '********************************************************************************
     ' Purpose:  Acknowledges the write event is requested by the user.
     '********************************************************************************
-    Private Sub m_olMailItem1_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem1_Write(ByRef Cancel As Boolean) Handles m_olMailItem1.Write
         Dim itemId As String
 
         ' An item not yet stored has an empty Entry ID, so its field name waits on the pending
@@ -342,7 +342,7 @@ ErrHandler:
         End If
 
     End Sub
-    Private Sub m_olMailItem2_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem2_Write(ByRef Cancel As Boolean) Handles m_olMailItem2.Write
         Dim itemId As String
 
         If m_olMailItem2.EntryID <> "" Then
@@ -354,7 +354,7 @@ ErrHandler:
         End If
 
     End Sub
-    Private Sub m_olMailItem3_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem3_Write(ByRef Cancel As Boolean) Handles m_olMailItem3.Write
         Dim itemId As String
 
         If m_olMailItem3.EntryID <> "" Then
@@ -366,7 +366,7 @@ ErrHandler:
         End If
 
     End Sub
-    Private Sub m_olMailItem4_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem4_Write(ByRef Cancel As Boolean) Handles m_olMailItem4.Write
         Dim itemId As String
 
         If m_olMailItem4.EntryID <> "" Then
@@ -378,7 +378,7 @@ ErrHandler:
         End If
 
     End Sub
-    Private Sub m_olMailItem5_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem5_Write(ByRef Cancel As Boolean) Handles m_olMailItem5.Write
         Dim itemId As String
 
         If m_olMailItem5.EntryID <> "" Then
@@ -390,7 +390,7 @@ ErrHandler:
         End If
 
     End Sub
-    Private Sub m_olMailItem6_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem6_Write(ByRef Cancel As Boolean) Handles m_olMailItem6.Write
         Dim itemId As String
 
         If m_olMailItem6.EntryID <> "" Then
@@ -402,7 +402,7 @@ ErrHandler:
         End If
 
     End Sub
-    Private Sub m_olMailItem7_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem7_Write(ByRef Cancel As Boolean) Handles m_olMailItem7.Write
         Dim itemId As String
 
         If m_olMailItem7.EntryID <> "" Then
@@ -414,7 +414,7 @@ ErrHandler:
         End If
 
     End Sub
-    Private Sub m_olMailItem8_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem8_Write(ByRef Cancel As Boolean) Handles m_olMailItem8.Write
         Dim itemId As String
 
         If m_olMailItem8.EntryID <> "" Then
@@ -426,7 +426,7 @@ ErrHandler:
         End If
 
     End Sub
-    Private Sub m_olMailItem9_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem9_Write(ByRef Cancel As Boolean) Handles m_olMailItem9.Write
         Dim itemId As String
 
         If m_olMailItem9.EntryID <> "" Then
@@ -438,7 +438,7 @@ ErrHandler:
         End If
 
     End Sub
-    Private Sub m_olMailItem10_Write(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem10_Write(ByRef Cancel As Boolean) Handles m_olMailItem10.Write
         Dim itemId As String
 
         If m_olMailItem10.EntryID <> "" Then
@@ -458,7 +458,7 @@ ErrHandler:
     '********************************************************************************
     ' Purpose:  Attempts to close the requested item.
     '********************************************************************************
-    Private Sub m_olMailItem1_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem1_Close(ByRef Cancel As Boolean) Handles m_olMailItem1.Close
         ' Cancel starts as True and becomes False only when retVal is 0, which is always the case
         ' with the current CloseItem.
         Dim retVal As Integer
@@ -489,7 +489,7 @@ ErrHandler:
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMailItem2_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem2_Close(ByRef Cancel As Boolean) Handles m_olMailItem2.Close
         Dim retVal As Integer
 
         'Default:  Do not close the item
@@ -513,7 +513,7 @@ ErrHandler:
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMailItem3_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem3_Close(ByRef Cancel As Boolean) Handles m_olMailItem3.Close
         Dim retVal As Integer
 
         'Default:  Do not close the item
@@ -537,7 +537,7 @@ ErrHandler:
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMailItem4_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem4_Close(ByRef Cancel As Boolean) Handles m_olMailItem4.Close
         Dim retVal As Integer
 
         'Default:  Do not close the item
@@ -561,7 +561,7 @@ ErrHandler:
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMailItem5_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem5_Close(ByRef Cancel As Boolean) Handles m_olMailItem5.Close
         Dim retVal As Integer
 
         'Default:  Do not close the item
@@ -585,7 +585,7 @@ ErrHandler:
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMailItem6_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem6_Close(ByRef Cancel As Boolean) Handles m_olMailItem6.Close
         Dim retVal As Integer
 
         'Default:  Do not close the item
@@ -609,7 +609,7 @@ ErrHandler:
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMailItem7_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem7_Close(ByRef Cancel As Boolean) Handles m_olMailItem7.Close
         Dim retVal As Integer
 
         'Default:  Do not close the item
@@ -633,7 +633,7 @@ ErrHandler:
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMailItem8_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem8_Close(ByRef Cancel As Boolean) Handles m_olMailItem8.Close
         Dim retVal As Integer
 
         'Default:  Do not close the item
@@ -657,7 +657,7 @@ ErrHandler:
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMailItem9_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem9_Close(ByRef Cancel As Boolean) Handles m_olMailItem9.Close
         Dim retVal As Integer
 
         'Default:  Do not close the item
@@ -681,7 +681,7 @@ ErrHandler:
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMailItem10_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMailItem10_Close(ByRef Cancel As Boolean) Handles m_olMailItem10.Close
         Dim retVal As Integer
 
         'Default:  Do not close the item
@@ -715,24 +715,24 @@ ErrHandler:
     '********************************************************************************
     ' Purpose:  Handle the Forward event for the PostItem
     '********************************************************************************
-    Private Sub m_olPostItem1_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem1_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem1.Forward
         ' Whatever ProcessClick returns becomes Cancel, and True stops Outlook from forwarding the
         ' post. The number passed matches the slot of the field raising the event.
         Cancel = ProcessClick("PostItem", 1, "Forward")
     End Sub
-    Private Sub m_olPostItem2_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem2_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem2.Forward
         Cancel = ProcessClick("PostItem", 2, "Forward")
     End Sub
-    Private Sub m_olPostItem3_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem3_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem3.Forward
         Cancel = ProcessClick("PostItem", 3, "Forward")
     End Sub
-    Private Sub m_olPostItem4_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem4_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem4.Forward
         Cancel = ProcessClick("PostItem", 4, "Forward")
     End Sub
-    Private Sub m_olPostItem5_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem5_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem5.Forward
         Cancel = ProcessClick("PostItem", 5, "Forward")
     End Sub
-    Private Sub m_olPostItem6_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olPostItem6_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem6.Forward
         Cancel = ProcessClick("PostItem", 6, "Forward")
     End Sub
 

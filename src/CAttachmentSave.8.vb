@@ -20,7 +20,7 @@ Partial Public Class CAttachmentSave
     ''' reference and cancels the close. Any other value drops the reference but still cancels the
     ''' close, so the window stays open and is no longer watched.
     ''' </summary>
-    Private Sub m_olMeetingItem1_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem1_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem1.Close
         ' Starts cancelled so the close goes ahead only when CloseItem reports 0.
         Cancel = True
         Dim olItem As Object
@@ -49,7 +49,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMeetingItem2_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem2_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem2.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -68,7 +68,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMeetingItem3_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem3_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem3.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -87,7 +87,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMeetingItem4_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem4_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem4.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -106,7 +106,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMeetingItem5_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem5_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem5.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -125,7 +125,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMeetingItem6_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem6_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem6.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -144,7 +144,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMeetingItem7_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem7_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem7.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -163,7 +163,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMeetingItem8_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem8_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem8.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -182,7 +182,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMeetingItem9_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem9_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem9.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -201,7 +201,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olMeetingItem10_Close(ByRef Cancel As Boolean)
+    Private Sub m_olMeetingItem10_Close(ByRef Cancel As Boolean) Handles m_olMeetingItem10.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -225,34 +225,34 @@ Partial Public Class CAttachmentSave
     ''' ProcessClick's result becomes Cancel, so True stops Outlook from opening the forward. The
     ''' item type, slot number and action name are passed as fixed text and numbers.
     ''' </summary>
-    Private Sub m_olReportItem1_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem1_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem1.Forward
         Cancel = ProcessClick("ReportItem", 1, "Forward")
     End Sub
-    Private Sub m_olReportItem2_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem2_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem2.Forward
         Cancel = ProcessClick("ReportItem", 2, "Forward")
     End Sub
-    Private Sub m_olReportItem3_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem3_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem3.Forward
         Cancel = ProcessClick("ReportItem", 3, "Forward")
     End Sub
-    Private Sub m_olReportItem4_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem4_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem4.Forward
         Cancel = ProcessClick("ReportItem", 4, "Forward")
     End Sub
-    Private Sub m_olReportItem5_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem5_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem5.Forward
         Cancel = ProcessClick("ReportItem", 5, "Forward")
     End Sub
-    Private Sub m_olReportItem6_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem6_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem6.Forward
         Cancel = ProcessClick("ReportItem", 6, "Forward")
     End Sub
-    Private Sub m_olReportItem7_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem7_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem7.Forward
         Cancel = ProcessClick("ReportItem", 7, "Forward")
     End Sub
-    Private Sub m_olReportItem8_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem8_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem8.Forward
         Cancel = ProcessClick("ReportItem", 8, "Forward")
     End Sub
-    Private Sub m_olReportItem9_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem9_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem9.Forward
         Cancel = ProcessClick("ReportItem", 9, "Forward")
     End Sub
-    Private Sub m_olReportItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem10.Forward
         ' The index comes from m_demoLimit rather than a literal 10; both are 10 as declared.
         Cancel = ProcessClick("ReportItem", m_demoLimit, "Forward")
     End Sub
@@ -261,34 +261,34 @@ Partial Public Class CAttachmentSave
     ''' <summary>
     ''' Same contract as Forward: a True result cancels the reply.
     ''' </summary>
-    Private Sub m_olReportItem1_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem1_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem1.Reply
         Cancel = ProcessClick("ReportItem", 1, "Reply")
     End Sub
-    Private Sub m_olReportItem2_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem2_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem2.Reply
         Cancel = ProcessClick("ReportItem", 2, "Reply")
     End Sub
-    Private Sub m_olReportItem3_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem3_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem3.Reply
         Cancel = ProcessClick("ReportItem", 3, "Reply")
     End Sub
-    Private Sub m_olReportItem4_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem4_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem4.Reply
         Cancel = ProcessClick("ReportItem", 4, "Reply")
     End Sub
-    Private Sub m_olReportItem5_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem5_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem5.Reply
         Cancel = ProcessClick("ReportItem", 5, "Reply")
     End Sub
-    Private Sub m_olReportItem6_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem6_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem6.Reply
         Cancel = ProcessClick("ReportItem", 6, "Reply")
     End Sub
-    Private Sub m_olReportItem7_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem7_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem7.Reply
         Cancel = ProcessClick("ReportItem", 7, "Reply")
     End Sub
-    Private Sub m_olReportItem8_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem8_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem8.Reply
         Cancel = ProcessClick("ReportItem", 8, "Reply")
     End Sub
-    Private Sub m_olReportItem9_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem9_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem9.Reply
         Cancel = ProcessClick("ReportItem", 9, "Reply")
     End Sub
-    Private Sub m_olReportItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem10.Reply
         Cancel = ProcessClick("ReportItem", m_demoLimit, "Reply")
     End Sub
 
@@ -297,34 +297,34 @@ Partial Public Class CAttachmentSave
     ''' The action name passed is "ReplyToAll", not the event name ReplyAll; ProcessClick is given
     ''' that exact text.
     ''' </summary>
-    Private Sub m_olReportItem1_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem1_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem1.ReplyAll
         Cancel = ProcessClick("ReportItem", 1, "ReplyToAll")
     End Sub
-    Private Sub m_olReportItem2_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem2_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem2.ReplyAll
         Cancel = ProcessClick("ReportItem", 2, "ReplyToAll")
     End Sub
-    Private Sub m_olReportItem3_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem3_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem3.ReplyAll
         Cancel = ProcessClick("ReportItem", 3, "ReplyToAll")
     End Sub
-    Private Sub m_olReportItem4_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem4_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem4.ReplyAll
         Cancel = ProcessClick("ReportItem", 4, "ReplyToAll")
     End Sub
-    Private Sub m_olReportItem5_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem5_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem5.ReplyAll
         Cancel = ProcessClick("ReportItem", 5, "ReplyToAll")
     End Sub
-    Private Sub m_olReportItem6_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem6_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem6.ReplyAll
         Cancel = ProcessClick("ReportItem", 6, "ReplyToAll")
     End Sub
-    Private Sub m_olReportItem7_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem7_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem7.ReplyAll
         Cancel = ProcessClick("ReportItem", 7, "ReplyToAll")
     End Sub
-    Private Sub m_olReportItem8_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem8_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem8.ReplyAll
         Cancel = ProcessClick("ReportItem", 8, "ReplyToAll")
     End Sub
-    Private Sub m_olReportItem9_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem9_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem9.ReplyAll
         Cancel = ProcessClick("ReportItem", 9, "ReplyToAll")
     End Sub
-    Private Sub m_olReportItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean)
+    Private Sub m_olReportItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem10.ReplyAll
         Cancel = ProcessClick("ReportItem", m_demoLimit, "ReplyToAll")
     End Sub
 
@@ -332,34 +332,34 @@ Partial Public Class CAttachmentSave
     ''' Clearing the field unhooks this slot's events once the item is sent. Cancel is left
     ''' unchanged, so the send is never blocked here.
     ''' </summary>
-    Private Sub m_olReportItem1_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem1_Send(ByRef Cancel As Boolean) Handles m_olReportItem1.Send
         m_olReportItem1 = Nothing
     End Sub
-    Private Sub m_olReportItem2_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem2_Send(ByRef Cancel As Boolean) Handles m_olReportItem2.Send
         m_olReportItem2 = Nothing
     End Sub
-    Private Sub m_olReportItem3_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem3_Send(ByRef Cancel As Boolean) Handles m_olReportItem3.Send
         m_olReportItem3 = Nothing
     End Sub
-    Private Sub m_olReportItem4_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem4_Send(ByRef Cancel As Boolean) Handles m_olReportItem4.Send
         m_olReportItem4 = Nothing
     End Sub
-    Private Sub m_olReportItem5_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem5_Send(ByRef Cancel As Boolean) Handles m_olReportItem5.Send
         m_olReportItem5 = Nothing
     End Sub
-    Private Sub m_olReportItem6_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem6_Send(ByRef Cancel As Boolean) Handles m_olReportItem6.Send
         m_olReportItem6 = Nothing
     End Sub
-    Private Sub m_olReportItem7_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem7_Send(ByRef Cancel As Boolean) Handles m_olReportItem7.Send
         m_olReportItem7 = Nothing
     End Sub
-    Private Sub m_olReportItem8_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem8_Send(ByRef Cancel As Boolean) Handles m_olReportItem8.Send
         m_olReportItem8 = Nothing
     End Sub
-    Private Sub m_olReportItem9_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem9_Send(ByRef Cancel As Boolean) Handles m_olReportItem9.Send
         m_olReportItem9 = Nothing
     End Sub
-    Private Sub m_olReportItem10_Send(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem10_Send(ByRef Cancel As Boolean) Handles m_olReportItem10.Send
         m_olReportItem10 = Nothing
     End Sub
 
@@ -368,7 +368,7 @@ Partial Public Class CAttachmentSave
     ''' unsaved ones are keyed by the field's own name, so renaming a field changes the key recorded
     ''' for it.
     ''' </summary>
-    Private Sub m_olReportItem1_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem1_Write(ByRef Cancel As Boolean) Handles m_olReportItem1.Write
         Dim theEntryID As String
         ' Relies on the field being set, which holds because this handler only fires while the
         ' slot holds an item.
@@ -382,7 +382,7 @@ Partial Public Class CAttachmentSave
             AddToPendingList(theEntryID)
         End If
     End Sub
-    Private Sub m_olReportItem2_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem2_Write(ByRef Cancel As Boolean) Handles m_olReportItem2.Write
         Dim theEntryID As String
         If m_olReportItem2.EntryID <> "" Then
             theEntryID = m_olReportItem2.EntryID
@@ -392,7 +392,7 @@ Partial Public Class CAttachmentSave
             AddToPendingList(theEntryID)
         End If
     End Sub
-    Private Sub m_olReportItem3_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem3_Write(ByRef Cancel As Boolean) Handles m_olReportItem3.Write
         Dim theEntryID As String
         If m_olReportItem3.EntryID <> "" Then
             theEntryID = m_olReportItem3.EntryID
@@ -402,7 +402,7 @@ Partial Public Class CAttachmentSave
             AddToPendingList(theEntryID)
         End If
     End Sub
-    Private Sub m_olReportItem4_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem4_Write(ByRef Cancel As Boolean) Handles m_olReportItem4.Write
         Dim theEntryID As String
         If m_olReportItem4.EntryID <> "" Then
             theEntryID = m_olReportItem4.EntryID
@@ -412,7 +412,7 @@ Partial Public Class CAttachmentSave
             AddToPendingList(theEntryID)
         End If
     End Sub
-    Private Sub m_olReportItem5_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem5_Write(ByRef Cancel As Boolean) Handles m_olReportItem5.Write
         Dim theEntryID As String
         If m_olReportItem5.EntryID <> "" Then
             theEntryID = m_olReportItem5.EntryID
@@ -422,7 +422,7 @@ Partial Public Class CAttachmentSave
             AddToPendingList(theEntryID)
         End If
     End Sub
-    Private Sub m_olReportItem6_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem6_Write(ByRef Cancel As Boolean) Handles m_olReportItem6.Write
         Dim theEntryID As String
         If m_olReportItem6.EntryID <> "" Then
             theEntryID = m_olReportItem6.EntryID
@@ -432,7 +432,7 @@ Partial Public Class CAttachmentSave
             AddToPendingList(theEntryID)
         End If
     End Sub
-    Private Sub m_olReportItem7_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem7_Write(ByRef Cancel As Boolean) Handles m_olReportItem7.Write
         Dim theEntryID As String
         If m_olReportItem7.EntryID <> "" Then
             theEntryID = m_olReportItem7.EntryID
@@ -442,7 +442,7 @@ Partial Public Class CAttachmentSave
             AddToPendingList(theEntryID)
         End If
     End Sub
-    Private Sub m_olReportItem8_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem8_Write(ByRef Cancel As Boolean) Handles m_olReportItem8.Write
         Dim theEntryID As String
         If m_olReportItem8.EntryID <> "" Then
             theEntryID = m_olReportItem8.EntryID
@@ -452,7 +452,7 @@ Partial Public Class CAttachmentSave
             AddToPendingList(theEntryID)
         End If
     End Sub
-    Private Sub m_olReportItem9_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem9_Write(ByRef Cancel As Boolean) Handles m_olReportItem9.Write
         Dim theEntryID As String
         If m_olReportItem9.EntryID <> "" Then
             theEntryID = m_olReportItem9.EntryID
@@ -462,7 +462,7 @@ Partial Public Class CAttachmentSave
             AddToPendingList(theEntryID)
         End If
     End Sub
-    Private Sub m_olReportItem10_Write(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem10_Write(ByRef Cancel As Boolean) Handles m_olReportItem10.Write
         Dim theEntryID As String
         If m_olReportItem10.EntryID <> "" Then
             theEntryID = m_olReportItem10.EntryID
@@ -477,7 +477,7 @@ Partial Public Class CAttachmentSave
     ''' Report items follow the same close pattern as meeting items: 0 releases and closes, 1 keeps
     ''' and cancels, and anything else releases but still cancels.
     ''' </summary>
-    Private Sub m_olReportItem1_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem1_Close(ByRef Cancel As Boolean) Handles m_olReportItem1.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -498,7 +498,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olReportItem2_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem2_Close(ByRef Cancel As Boolean) Handles m_olReportItem2.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -517,7 +517,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olReportItem3_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem3_Close(ByRef Cancel As Boolean) Handles m_olReportItem3.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -536,7 +536,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olReportItem4_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem4_Close(ByRef Cancel As Boolean) Handles m_olReportItem4.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -555,7 +555,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olReportItem5_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem5_Close(ByRef Cancel As Boolean) Handles m_olReportItem5.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -574,7 +574,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olReportItem6_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem6_Close(ByRef Cancel As Boolean) Handles m_olReportItem6.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -593,7 +593,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olReportItem7_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem7_Close(ByRef Cancel As Boolean) Handles m_olReportItem7.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -612,7 +612,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olReportItem8_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem8_Close(ByRef Cancel As Boolean) Handles m_olReportItem8.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -631,7 +631,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olReportItem9_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem9_Close(ByRef Cancel As Boolean) Handles m_olReportItem9.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32
@@ -650,7 +650,7 @@ Partial Public Class CAttachmentSave
             Cancel = True
         End If
     End Sub
-    Private Sub m_olReportItem10_Close(ByRef Cancel As Boolean)
+    Private Sub m_olReportItem10_Close(ByRef Cancel As Boolean) Handles m_olReportItem10.Close
         Cancel = True
         Dim olItem As Object
         Dim result As Int32

@@ -141,7 +141,7 @@ Partial Public Class CAttachmentSave
     Private Sub Class_Terminate_Renamed()
         m_engine = Nothing
 
-        IModuleAPI_YSShutdown()
+        YSShutdown()
     End Sub
 
     Private ReadOnly Property Key As String Implements IModuleAPI.Key

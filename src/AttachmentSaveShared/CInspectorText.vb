@@ -31,6 +31,26 @@ generic_handler:
         Return retVal
     End Function
     ''' <summary>
+    ''' Types the text at the cursor of the item's editor, in place of any selected text.
+    ''' </summary>
+    Public Function InsertTextAtCurrentPosition(ByRef insp As Inspector, ByVal textToInsert As String) As Boolean
+        On Error GoTo generic_handler
+        Dim retVal As Boolean = False
+        Dim doc As Word.Document
+        Dim lastLineNumber As Integer = 2
+        doc = CType(insp.WordEditor, Word.Document)
+        lastLineNumber = 4
+        doc.Application.Selection.TypeText(textToInsert)
+        lastLineNumber = 6
+        doc = Nothing
+        Return True
+generic_handler:
+        Const section As String = "CInspectorText.InsertTextAtCurrentPosition(Inspector)"
+        Dim msg As String = "Error occurred at line " & CStr(lastLineNumber) & ".  Reason: " & Err.Description
+        CYSUtil.YSUtil_MsgBox(msg, MsgBoxResult.Ok, section)
+        Return retVal
+    End Function
+    ''' <summary>
     ''' The CType fails if the inspector's WordEditor is not a Word document, and the handler then
     ''' returns False.
     ''' </summary>
