@@ -1,0 +1,10 @@
+#!/usr/bin/env bash
+# Builds the module with its stand-ins and starts the host, which reads its actions from standard
+# input. Saved files go under the folder it is started from. Dialogs show on $DISPLAY when there is
+# one, else on a virtual display.
+here="$(cd "$(dirname "$0")" && pwd)"
+dotnet build "$here/Host.vbproj" -nologo -v q -clp:ErrorsOnly < /dev/null >&2 || exit 1
+if [ -n "$DISPLAY" ]; then
+    exec mono "$here/bin/Debug/net48/Host.exe"
+fi
+exec xvfb-run -a mono "$here/bin/Debug/net48/Host.exe"
