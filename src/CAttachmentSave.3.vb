@@ -437,7 +437,7 @@ PROC_ERR:
                     ' Searching from index 3 skips the leading "\\". For example, "\\Box\Sent
                     ' Items" finds the backslash at 5, leaving "\Sent Items" with its leading
                     ' separator.
-                    backslashPos = imitateOLFolder.IndexOf(System.IO.Path.DirectorySeparatorChar, 3)
+                    backslashPos = imitateOLFolder.IndexOf("\"c, 3)
                     If backslashPos <> -1 Then
                         'inbox will be \inbox
                         imitateOLFolder = imitateOLFolder.Substring(backslashPos)

@@ -278,7 +278,7 @@ ErrorHandler:
                             ' mailbox name, so "\Inbox\Reports" remains.
                             If folderPath.StartsWith("\\") Then
 
-                                Dim index As Integer = folderPath.IndexOf(Path.DirectorySeparatorChar, 3)
+                                Dim index As Integer = folderPath.IndexOf("\"c, 3)
                                 If index <> -1 Then
                                     folderPath = folderPath.Substring(index)
                                 End If
@@ -470,7 +470,7 @@ ErrorHandler:
 
                     If folderPath.StartsWith("\\") Then
 
-                        Dim index As Integer = folderPath.IndexOf(Path.DirectorySeparatorChar, 3)
+                        Dim index As Integer = folderPath.IndexOf("\"c, 3)
                         If index <> -1 Then
                             folderPath = folderPath.Substring(index)
                         End If

@@ -1404,8 +1404,12 @@ ErrorHandler:
             pathWanted = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "SaveAsMRUPath", "")
         End If
 
+        ' A save path already ends with "\", and the file is saved as that path and the name.
+        Dim separator As String = System.IO.Path.DirectorySeparatorChar
+        If Right(pathWanted, 1) = "\" Then separator = ""
+
         If pathWanted <> "" Then
-            pathName = pathWanted & System.IO.Path.DirectorySeparatorChar & fileNameWanted
+            pathName = pathWanted & separator & fileNameWanted
         Else
             pathName = fileNameWanted
         End If
@@ -1437,11 +1441,11 @@ ErrorHandler:
                         lastPeriod = InStrRev(fileNameTemp, ".")
 
                         If lastPeriod = 0 Then
-                            pathName = pathWanted & System.IO.Path.DirectorySeparatorChar & fileNameWanted & "-" & iCtr
+                            pathName = pathWanted & separator & fileNameWanted & "-" & iCtr
                         Else
                             wordOne = Mid$(fileNameTemp, 1, lastPeriod - 1)
                             wordTwo = Mid$(fileNameTemp, lastPeriod, Len(fileNameTemp) - lastPeriod + 1)
-                            pathName = pathWanted & System.IO.Path.DirectorySeparatorChar & wordOne & "-" & iCtr & wordTwo
+                            pathName = pathWanted & separator & wordOne & "-" & iCtr & wordTwo
                         End If
 
                         iCtr = iCtr + 1
@@ -1454,7 +1458,7 @@ ErrorHandler:
         End If
 
         errLine = 80
-        fileNameWanted = IO.Path.GetFileName(pathName)
+        fileNameWanted = StripPath(pathName)
 
         WriteToLog("AutomaticallyRename", "Rename to " & fileNameWanted)
 
