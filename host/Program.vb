@@ -17,7 +17,7 @@ Public Module Program
     Public Sub Main()
         Start()
         Dim line As String = Console.ReadLine()
-        While line IsNot Nothing AndAlso Perform(line)
+        While line IsNot Nothing AndAlso TryPerform(line)
             line = Console.ReadLine()
         End While
         If line Is Nothing Then Perform("quit")
@@ -30,6 +30,15 @@ Public Module Program
         Engine.LoadModule(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AttachmentSave.dll"), "CAttachmentSave_NET.CAttachmentSave")
         Engine.OpenExplorer()
     End Sub
+
+    Private Function TryPerform(ByVal line As String) As Boolean
+        Try
+            Return Perform(line)
+        Catch ex As Exception
+            Console.WriteLine("Cannot do """ & line & """: " & ex.Message)
+            Return True
+        End Try
+    End Function
 
     ''' <summary>Performs one action, written as words with "quotes" around those with spaces; False after quit.</summary>
     Public Function Perform(ByVal line As String) As Boolean

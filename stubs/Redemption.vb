@@ -8,9 +8,25 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 
 Namespace Redemption
 
+    ''' <summary>Reads and writes the members of the item it holds, as Redemption passes them through.</summary>
     <ProgId("SSOutlook.SSSafeMailItem")>
     Public Class SafeMailItem
         Public Property Item As Object
+
+        Public ReadOnly Property Attachments As Object
+            Get
+                Return Item.Attachments
+            End Get
+        End Property
+
+        Public Property BodyFormat As Object
+            Get
+                Return Item.BodyFormat
+            End Get
+            Set(ByVal value As Object)
+                Item.BodyFormat = value
+            End Set
+        End Property
 
         Public Property Body As String
             Get
