@@ -4,6 +4,7 @@ Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports Host
+Imports Microsoft.Office.Interop.Outlook
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -12,16 +13,16 @@ Public MustInherit Class HostTest
     Implements IDisposable
 
     Protected Const AppTitle As String = "ElnetoSuite"
-    Protected ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "attachment-save-test-" & Guid.NewGuid().ToString("N"))
+    Protected ReadOnly WorkFolder As String = Path.Combine(Path.GetTempPath(), "attachment-save-test-" & Guid.NewGuid().ToString("N"))
     Protected ReadOnly Output As New StringWriter()
     Protected ReadOnly Dialogs As New DialogAnswers()
     Private ReadOnly m_console As TextWriter = Console.Out
     Private m_running As Boolean
 
     Protected Sub New()
-        Directory.CreateDirectory(Folder)
-        Environment.CurrentDirectory = Folder
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Folder, "data"))
+        Directory.CreateDirectory(WorkFolder)
+        Environment.CurrentDirectory = WorkFolder
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(WorkFolder, "data"))
         Try
             DeleteSetting(AppTitle)
         Catch ex As ArgumentException
@@ -62,12 +63,32 @@ Public MustInherit Class HostTest
         End Get
     End Property
 
+    ''' <summary>Where the Inbox's attachments go with SavePath "Saved\" and the folders mirrored.</summary>
+    Protected ReadOnly Property InboxSaveFolder As String
+        Get
+            Return "Saved\Mailbox - " & Environment.UserName & "\Inbox\"
+        End Get
+    End Property
+
+    Protected Function OutlookFolder(ByVal kind As OlDefaultFolders) As MAPIFolder
+        Return Program.Outlook.GetNamespace("MAPI").GetDefaultFolder(kind)
+    End Function
+
+    ''' <summary>The n-th item of a folder.</summary>
+    Protected Function Item(ByVal kind As OlDefaultFolders, Optional ByVal n As Integer = 1) As OutlookItem
+        Return CType(OutlookFolder(kind).Items.Item(n), OutlookItem)
+    End Function
+
+    Protected Shared Function Attached(ByVal item As OutlookItem) As String()
+        Return Enumerable.Range(1, item.Attachments.Count).Select(Function(i) item.Attachments.Item(i).DisplayName).ToArray()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If m_running Then Program.Perform("quit")
         Dialogs.Dispose()
         Console.SetOut(m_console)
         Environment.CurrentDirectory = Path.GetTempPath()
-        Directory.Delete(Folder, True)
+        Directory.Delete(WorkFolder, True)
     End Sub
 End Class
 
@@ -80,6 +101,7 @@ Public Class DialogAnswers
     Implements IDisposable
 
     Private WithEvents m_timer As New Timer() With {.Interval = 50}
+    Private ReadOnly m_seen As New Dictionary(Of Form, Date)
     Private ReadOnly m_answered As New HashSet(Of Form)
     Public ReadOnly Answers As New Queue(Of String)
     Public ReadOnly Shown As New List(Of String)
@@ -102,9 +124,12 @@ Public Class DialogAnswers
     End Property
 
     Private Sub m_timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
-        For Each form As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If form.Visible AndAlso m_answered.Add(form) Then Respond(form)
-        Next
+        ' The dialog on top is answered once it has settled: Mono's file dialog hangs when it is
+        ' closed while it still draws its file list.
+        Dim top As Form = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible)
+        If top Is Nothing Then Return
+        If Not m_seen.ContainsKey(top) Then m_seen(top) = Now
+        If Now - m_seen(top) > TimeSpan.FromMilliseconds(400) AndAlso m_answered.Add(top) Then Respond(top)
     End Sub
 
     Private Sub Respond(ByVal form As Form)
