@@ -133,6 +133,7 @@ Namespace ElnetoInterfaceEngine
                 Console.WriteLine("Engine: no folder " & folderEntryId & " to subscribe")
                 Return 0
             End If
+            If Subscriptions.Contains(folder.FolderPath) Then Return 1
             Dim handler As Outlook.Items.ItemAddEventHandler =
                 Sub(item As Object)
                     Dim eventSelector As EventSelectorType = selector

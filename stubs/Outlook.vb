@@ -117,6 +117,14 @@ Namespace Microsoft.Office.Interop.Outlook
         End Sub
     End Class
 
+    ''' <summary>An item that keeps a program's private data in a folder.</summary>
+    Public Class StorageItemClass
+        Inherits OutlookItem
+        Public Sub New(ByVal app As Application)
+            MyBase.New(app)
+        End Sub
+    End Class
+
     ''' <summary>
     ''' What all item types share. Body, HTMLBody and RTFBody stay in step: an HTML item keeps its
     ''' HTML, the others their text, and each of the three is rendered from that on reading.
