@@ -121,10 +121,10 @@ Partial Public Class CAttachmentSave
                                 Dim intResponse As Integer
 
                                 ' A stored non-zero PredefinedDeleteOption takes the place of the
-                                ' dialog. Code 3 deletes this file, 4 deletes and stops asking for
-                                ' the batch, and 2 keeps the file and stops asking. Any other code
-                                ' leaves Response as it stands. Response is shared by all links of
-                                ' this mail.
+                                ' dialog. Code 3 deletes this file, 1 keeps it, 4 deletes and stops
+                                ' asking for the batch, and 2 keeps the file and stops asking. Any
+                                ' other code leaves Response as it stands. Response is shared by all
+                                ' links of this mail.
                                 intResponse = GetSetting(YSUtil_GetAppTitle(), "AttachmentSave", "PredefinedDeleteOption", "0")
                                 If intResponse = 0 Then
                                     Dim YesNoPrompt As New frmYesNoPrompt
@@ -136,6 +136,9 @@ Partial Public Class CAttachmentSave
 
                                 If intResponse = 3 Then
                                     Response = True
+                                End If
+                                If intResponse = 1 Then
+                                    Response = False
                                 End If
                                 If intResponse = 4 Then
                                     Response = True

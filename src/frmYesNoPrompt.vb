@@ -122,9 +122,9 @@ Friend Class frmYesNoPrompt
         YSUtil_SetTheme(hForm)
         ' LangStrings and FileToBeDeletedPath must be set before the form is shown, because
         ' Load reads both.
+        SetControlsWithLocalStrings()
         lblWindowMessage.Text = YSUtil_GetHelpForControl(m_langStrings, "246") + m_filePath + vbCrLf + YSUtil_GetHelpForControl(m_langStrings, "247")
         YSUtil_CenterForm(Me)
-        SetControlsWithLocalStrings()
         ' Brings the prompt in front of other windows so it is not hidden behind the mail
         ' window.
         SetForegroundWindow(Me.Handle.ToInt32())
