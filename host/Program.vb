@@ -13,6 +13,7 @@ Public Module Program
 
     Public Property Outlook As Application
     Public Property Engine As Engine
+    Public Property LoadedModule As IModuleAPI
 
     Public Sub Main()
         Start()
@@ -27,7 +28,7 @@ Public Module Program
     Public Sub Start(Optional ByVal subscriptionLimit As Integer = 32)
         Outlook = New Application(Environment.UserName)
         Engine = New Engine(Outlook, subscriptionLimit)
-        Engine.LoadModule(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AttachmentSave.dll"), "CAttachmentSave_NET.CAttachmentSave")
+        LoadedModule = Engine.LoadModule(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AttachmentSave.dll"), "CAttachmentSave_NET.CAttachmentSave")
         Engine.OpenExplorer()
     End Sub
 

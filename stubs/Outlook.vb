@@ -267,9 +267,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>Raises Write; a new item is stored in Drafts and so gets its EntryID.</summary>
         Public Sub Save() Implements _Item.Save
-            Dim cancel As Boolean = False
-            RaiseEvent ItemWrite(cancel)
-            If cancel Then Return
+            If Cancelled(ItemWriteEvent, Nothing) Then Return
             If Folder Is Nothing Then Session.GetDefaultFolder(OlDefaultFolders.olFolderDrafts).AddItem(Me)
             m_saved = True
         End Sub
@@ -343,18 +341,18 @@ Namespace Microsoft.Office.Interop.Outlook
         ''' it built, and hands the response back unless a handler cancelled it.
         ''' </summary>
         Public Function UserRespond(ByVal action As String) As Object
-            Dim cancel As Boolean = False
             Dim response As Object
+            Dim cancel As Boolean
             Select Case action
                 Case "forward"
                     response = Forward()
-                    RaiseEvent ItemForward(response, cancel)
+                    cancel = Cancelled(ItemForwardEvent, response)
                 Case "reply"
                     response = Reply()
-                    RaiseEvent ItemReply(response, cancel)
+                    cancel = Cancelled(ItemReplyEvent, response)
                 Case Else
                     response = ReplyAll()
-                    RaiseEvent ItemReplyAll(response, cancel)
+                    cancel = Cancelled(ItemReplyAllEvent, response)
             End Select
             If cancel Then Return Nothing
             Return response
@@ -362,9 +360,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>The user's Send: unless cancelled, the mail leaves its inspector and lands in Sent Items.</summary>
         Public Function UserSend() As Boolean
-            Dim cancel As Boolean = False
-            RaiseEvent ItemSend(cancel)
-            If cancel Then Return False
+            If Cancelled(ItemSendEvent, Nothing) Then Return False
             m_app.CloseInspectors(Me)
             If Folder IsNot Nothing Then Folder.RemoveItem(Me)
             m_receivedTime = Now
@@ -375,10 +371,28 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>The user's Close of the item's inspector, unless cancelled.</summary>
         Public Function UserClose() As Boolean
+            If Cancelled(ItemCloseEvent, Nothing) Then Return False
+            m_app.CloseInspectors(Me)
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Raises an item event as Outlook does through COM: each add-in's handler in turn; one that
+        ''' fails neither stops Outlook nor cancels anything.
+        ''' </summary>
+        Private Shared Function Cancelled(ByVal handlers As [Delegate], ByVal response As Object) As Boolean
             Dim cancel As Boolean = False
-            RaiseEvent ItemClose(cancel)
-            If Not cancel Then m_app.CloseInspectors(Me)
-            Return Not cancel
+            If handlers Is Nothing Then Return False
+            For Each handler As [Delegate] In handlers.GetInvocationList()
+                Dim args As Object() = If(response Is Nothing, {CObj(cancel)}, {response, cancel})
+                Try
+                    handler.DynamicInvoke(args)
+                    cancel = CBool(args(args.Length - 1))
+                Catch ex As System.Reflection.TargetInvocationException
+                    Console.Error.WriteLine("Outlook: an add-in's " & handler.Method.Name & " failed: " & ex.InnerException.Message)
+                End Try
+            Next
+            Return cancel
         End Function
 
         ''' <summary>
