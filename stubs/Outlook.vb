@@ -147,6 +147,7 @@ Namespace Microsoft.Office.Interop.Outlook
         Private m_saved As Boolean
         Friend m_entryId As String = ""
         Friend m_receivedTime As Date
+        Friend m_inspector As Inspector
         Friend Folder As MAPIFolder
 
         Protected Sub New(ByVal app As Application)
@@ -301,9 +302,11 @@ Namespace Microsoft.Office.Interop.Outlook
             GetInspector.Activate()
         End Sub
 
+        ''' <summary>The item's one inspector, opened or not.</summary>
         Public ReadOnly Property GetInspector As Inspector Implements _Item.GetInspector
             Get
-                Return m_app.InspectorOf(Me)
+                If m_inspector Is Nothing Then m_inspector = New Inspector(m_app, Me)
+                Return m_inspector
             End Get
         End Property
 
@@ -518,13 +521,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Return m_open(m_open.Count - 1)
         End Function
 
-        Friend Function InspectorOf(ByVal item As OutlookItem) As Inspector
-            For Each open As Inspector In m_open
-                If open.CurrentItem Is item Then Return open
-            Next
-            Return New Inspector(Me, item)
-        End Function
-
         Friend Sub Activate(ByVal inspector As Inspector)
             If m_explorer.ActiveInlineResponse Is inspector.CurrentItem Then m_explorer.ActiveInlineResponse = Nothing
             If m_open.Remove(inspector) Then
@@ -537,6 +533,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Friend Sub CloseInspectors(ByVal item As OutlookItem)
             m_open.RemoveAll(Function(open) open.CurrentItem Is item)
+            item.m_inspector = Nothing
         End Sub
     End Class
 
