@@ -420,41 +420,48 @@ Namespace Microsoft.Office.Interop.Outlook
         End Function
     End Class
 
+    ''' <summary>An Outlook collection, counted from 1.</summary>
+    Public Class OutlookCollection(Of T)
+        Friend ReadOnly List As New List(Of T)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return List.Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(ByVal Index As Object) As T
+            Get
+                Return List(CInt(Index) - 1)
+            End Get
+        End Property
+    End Class
+
     Public Class Attachments
+        Inherits OutlookCollection(Of Attachment)
         Private ReadOnly m_item As OutlookItem
-        Private ReadOnly m_list As New List(Of Attachment)
 
         Friend Sub New(ByVal item As OutlookItem)
             m_item = item
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_list.Count
-            End Get
-        End Property
-
-        Public Function Item(ByVal Index As Object) As Attachment
-            Return m_list(CInt(Index) - 1)
-        End Function
-
         ''' <summary>Attaches a copy of the file.</summary>
         Public Function Add(ByVal Source As Object, Optional ByVal Type As Object = Nothing, Optional ByVal Position As Object = Nothing, Optional ByVal DisplayName As Object = Nothing) As Attachment
             Dim added As New Attachment(Me, FileNameOf(CStr(Source)), File.ReadAllBytes(LocalPath(CStr(Source))))
             If DisplayName IsNot Nothing Then added.DisplayName = CStr(DisplayName)
-            m_list.Add(added)
+            List.Add(added)
             m_item.Changed()
             Return added
         End Function
 
         Friend Sub Remove(ByVal attachment As Attachment)
-            m_list.Remove(attachment)
+            List.Remove(attachment)
             m_item.Changed()
         End Sub
 
         Friend Sub CopyTo(ByVal other As Attachments)
-            For Each one As Attachment In m_list
-                other.m_list.Add(New Attachment(other, one.FileName, one.Data) With {.DisplayName = one.DisplayName})
+            For Each one As Attachment In List
+                other.List.Add(New Attachment(other, one.FileName, one.Data) With {.DisplayName = one.DisplayName})
             Next
         End Sub
     End Class
@@ -640,18 +647,8 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Items
+        Inherits OutlookCollection(Of OutlookItem)
         Public Event ItemAdd(ByVal Item As Object)
-        Friend ReadOnly List As New List(Of OutlookItem)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
-        Public Function Item(ByVal Index As Object) As Object
-            Return List(CInt(Index) - 1)
-        End Function
 
         Friend Sub Added(ByVal item As OutlookItem)
             RaiseEvent ItemAdd(item)
@@ -677,19 +674,7 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Selection
-        Friend ReadOnly List As New List(Of Object)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal Index As Object) As Object
-            Get
-                Return List(CInt(Index) - 1)
-            End Get
-        End Property
+        Inherits OutlookCollection(Of Object)
     End Class
 
     Public Class Inspector
