@@ -84,6 +84,22 @@ Public Class ManualSaveTests
     End Sub
 
     <Fact>
+    Public Sub AnExistingFileIsReplacedOnlyWhenOverwritingIsWanted()
+        MakeFile("report.txt", "new")
+        Start("set SavePath Saved\", NoDialog, "set AutomaticRename 0", "deliver Inbox Report report.txt", "select Inbox")
+        File.WriteAllText(InboxSaveFolder & "report.txt", "old")
+        Dialogs.Answer("No")
+        Perform("click")
+        Assert.Equal("old", File.ReadAllText(InboxSaveFolder & "report.txt"))
+        Assert.Contains("Attachment Save: The file " & InboxSaveFolder & "report.txt already exists.", Dialogs.Text)
+        Assert.Equal({"report.txt"}, Attached(Item(OlDefaultFolders.olFolderInbox)))
+
+        Perform("set AutomaticRename 1", "set OverwriteWanted 1", "click")
+        Assert.Equal("new", File.ReadAllText(InboxSaveFolder & "report.txt"))
+        Assert.False(File.Exists(InboxSaveFolder & "report-1.txt"))
+    End Sub
+
+    <Fact>
     Public Sub TheMirroredPathCanLeaveOutTheMailboxName()
         MakeFile("report.txt", "report")
         Start("set SavePath Saved\", NoDialog, "set IncludeMailboxName 0", "deliver Inbox Report report.txt", "select Inbox", "click")
@@ -100,16 +116,17 @@ Public Class ManualSaveTests
 
         Assert.True(File.Exists(Path.Combine(WorkFolder, InboxSaveFolder & "budget.csv")))
         Assert.False(File.Exists(Path.Combine(WorkFolder, InboxSaveFolder & "report.txt")))
-        Assert.Equal({"report.txt"}, Attached(Item(OlDefaultFolders.olFolderInbox)))
+        Assert.Equal({"report.txt", "Paperclip retained by Attachment Save"}, Attached(Item(OlDefaultFolders.olFolderInbox)))
         Assert.Equal(WorkFolder, Setting("SaveAsMRUPath"))
     End Sub
 
     <Fact>
     Public Sub TheMailItselfCanBeSavedAsAFile()
         MakeFile("report.txt", "report")
-        Start("set SavePath Saved\", NoDialog, "set SaveEmailsWanted 1", "deliver Inbox ""Quarterly report"" report.txt", "select Inbox", "click")
+        Start("set SavePath Saved\", NoDialog, "set SaveEmailsWanted 1", "set SaveEmailsAs2 2", "deliver Inbox ""Quarterly report"" report.txt", "select Inbox", "click")
 
         Assert.Contains("Subject: Quarterly report", File.ReadAllText(InboxSaveFolder & "Quarterly report.msg"))
+        Assert.Equal("Mail about Quarterly report", File.ReadAllText(InboxSaveFolder & "Quarterly report.txt"))
     End Sub
 
     <Fact>
@@ -123,12 +140,13 @@ Public Class ManualSaveTests
     End Sub
 
     <Fact>
-    Public Sub AFileThatCannotBeWrittenStaysAttached()
+    Public Sub AFileThatCannotBeWrittenStaysAttachedAndItsMailIsKept()
         MakeFile("report.txt", "report")
         Directory.CreateDirectory(InboxSaveFolder & "report.txt")
-        Start("set SavePath Saved\", NoDialog, "deliver Inbox Report report.txt", "select Inbox", "click")
+        Start("set SavePath Saved\", NoDialog, "set PostProcess 2", "deliver Inbox Report report.txt", "select Inbox", "click")
 
-        Assert.Contains("leaving file attached", Dialogs.Text)
+        Assert.Contains("Error occurred at or near line 8", Dialogs.Text)
+        Assert.Contains("0 attachments were saved", Dialogs.Text)
         Assert.Contains("report.txt", Attached(Item(OlDefaultFolders.olFolderInbox)))
     End Sub
 End Class

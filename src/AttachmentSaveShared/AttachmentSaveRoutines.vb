@@ -425,7 +425,7 @@ ErrorHandler:
                 mailExtension = ".html"
             ElseIf emailType = m_formatIndexTEXT Then
                 saveAll = True
-                mailFormatIndex = Outlook.OlSaveAsType.olRTF
+                mailFormatIndex = Outlook.OlSaveAsType.olTXT
                 mailExtension = ".txt"
             ElseIf emailType = m_formatIndexRTF822 Then
                 saveAll = True
@@ -622,7 +622,7 @@ ErrorHandler:
                 overwriteWanted = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefOverwriteWanted, "0"))
                 WriteToLog("RenameIt", "overwriteWanted = " & overwriteWanted)
 
-                If Not overwriteWanted Then
+                If overwriteWanted = 0 Then
 
                     errLine = 22
                     Dim iCtr As Integer = 1
@@ -692,7 +692,7 @@ ErrorHandler:
 
                 overwriteWanted = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefOverwriteWanted, "0"))
 
-                If Not overwriteWanted Then
+                If overwriteWanted = 0 Then
                     errLine = 36
                     Dim iCtr As Integer = 1
                     If CYSUtil.YSUtil_FileExists(newMailFileName) Then
@@ -1170,6 +1170,7 @@ ErrorHandler:
         If attachmentCount > 1 Then
             m_multipleAttachmentsPath = path
         End If
+        Dim savedCountAtStart As Integer = AttachmentsRemovedCount
 
         For i = attachmentCount - 1 To 0 Step -1
             errLine = 12
@@ -1213,8 +1214,8 @@ ErrorHandler:
         ' update the email body to add the URL information
         errLine = 24
         m_multipleAttachmentsPath = ""
-        If result = 1 Then
-            AttachPaperclip(olMailItem)
+        If result <> 0 And AttachmentsRemovedCount <> savedCountAtStart Then
+            If removeAttachment Then AttachPaperclip(olMailItem)
 
             If m_HTMLBody <> "" Then
                 If addURL Then
@@ -1236,7 +1237,7 @@ ErrorHandler:
         oRealAtt = Nothing
         olMailItem = Nothing
 
-        If attachmentCount > 0 Then
+        If attachmentCount > 0 And result <> 0 Then
             SaveAttachments = True
         End If
 
@@ -1421,9 +1422,9 @@ ErrorHandler:
         If pathWanted <> "" Then
             ' generate a uniquely numbered filename if necessary
             overwriteWanted = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefOverwriteWanted, "0"))
-            WriteToLog("AutomaticallyRename", "Overwrite: " & overwriteWanted & " (0 = overwrite it)")
+            WriteToLog("AutomaticallyRename", "Overwrite: " & overwriteWanted & " (1 = overwrite it)")
 
-            If Not overwriteWanted Then
+            If overwriteWanted = 0 Then
                 iCtr = 1
                 errLine = 440
 
@@ -1591,7 +1592,7 @@ ErrorHandler:
                     pathName = path & fileName
                     If CYSUtil.YSUtil_FileExists(pathName) Then
                         errLine = 452
-                        Kill(pathName)
+                        If CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefOverwriteWanted, "0")) <> 0 Then Kill(pathName)
                         errLine = 454
                         ' File exists, check whether it is to be overwritten:
                         If My.Computer.FileSystem.FileExists(pathName) Then
@@ -1656,6 +1657,7 @@ ErrorHandler:
             ' The attachment date is changed to match that of the email.  This makes sense for
             ' attachments that are saved for archival reasons - like from Sent Items.
             On Error GoTo ErrorHandler
+            If errorOccurred Then Exit Function
 
             errLine = 9
             myDate = olMailItem.ReceivedTime
@@ -1735,6 +1737,7 @@ ErrorHandler:
             If execWanted Then
                 ExecuteProgram(pathName)
             End If
+            AttachmentsRemovedCount = AttachmentsRemovedCount + 1
         Else
 
             ' Do not save OLE attachments
@@ -1756,7 +1759,6 @@ ErrorHandler:
 
         errLine = 40
 
-        AttachmentsRemovedCount = AttachmentsRemovedCount + 1
         SaveAttachment = 1
 
         Exit Function
@@ -1923,14 +1925,14 @@ ErrorHandler:
                     errLine = 14
                     If appString <> "" Then
                         endPos = InStrRev(appString, "\")
-                        appName = Left(appString, endPos - 1)
+                        appName = Left(appString, endPos)
                         errLine = 16
                         retVal = Right(appString, Len(appString) - endPos)
 
                         retVal = SubstitutePathArgument(retVal, pathName)
-                        WriteToLog("ExecuteProgram", "Executing " & appName & "\" & retVal)
+                        WriteToLog("ExecuteProgram", "Executing " & appName & retVal)
 
-                        TmpCmd = appName & "\" & retVal
+                        TmpCmd = appName & retVal
 
                     End If
                 End If
