@@ -41,6 +41,19 @@ Public Class InspectorTextTests
     End Sub
 
     <Fact>
+    Public Sub TheUsersTextAboveAHeaderIsKept()
+        Dim mail As MailItem = NewMail("Thanks" & vbCrLf & vbCrLf & "From: Sam")
+        Assert.True(m_text.InsertTextBeforeNextEmailHeader(mail, "Seen."))
+        Assert.Equal("Thanks" & vbCrLf & "Seen." & vbCrLf & vbCrLf & vbCrLf & "From: Sam", mail.Body)
+
+        mail = NewMail("Thanks" & vbCrLf & "From: Sam")
+        Using errorBoxes As New DialogAnswers()
+            Assert.True(m_text.InsertTextBeforeNextEmailHeader(mail, "Seen."))
+        End Using
+        Assert.Equal("Seen." & vbCrLf & vbCrLf & "Thanks" & vbCrLf & "From: Sam", mail.Body)
+    End Sub
+
+    <Fact>
     Public Sub WithoutAHeaderTheTextGoesToTheEnd()
         Dim mail As MailItem = NewMail("Hi")
         Assert.True(m_text.InsertTextBeforeNextEmailHeader(mail, "Seen."))

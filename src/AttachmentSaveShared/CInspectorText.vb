@@ -166,9 +166,9 @@ generic_handler:
             ' StartsWith is case-sensitive, so only these exact English labels match. Other
             ' headers fall through to appending at the end.
             If par.StartsWith("From:") Or par.StartsWith("-----Original Message") Then
-                ' A header in paragraph 1 has no paragraphs before it, so new empty paragraphs are
-                ' created ahead of it instead.
-                If counter < 2 Then
+                ' A header in paragraph 1 or 2 has no paragraph two before it, so new empty
+                ' paragraphs are created ahead of the first paragraph instead.
+                If counter < 3 Then
                     'we want something in the email so skip past Outlook blank lines
                     nonBlankLineCounter = 1
                     rng = doc.Paragraphs(nonBlankLineCounter).Range
@@ -190,6 +190,8 @@ generic_handler:
                     rng = doc.Paragraphs(nonBlankLineCounter).Range
                     rng.InsertParagraphAfter()
                     rng.InsertParagraphAfter()
+                    ' A paragraph that holds text keeps it: the text goes into the first new one.
+                    If doc.Paragraphs(nonBlankLineCounter).Range.Text <> vbCr Then rng = doc.Paragraphs(nonBlankLineCounter + 1).Range
 
                     '
                     'add the text to be inserted
