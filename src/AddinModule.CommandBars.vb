@@ -359,11 +359,12 @@ ErrHandler:
         With m_engine.olApp
             i = .ActiveInspector
             ' With no open inspector, the response is taken to be an inline response in the active
-            ' explorer, and its inspector is fetched and activated. ProcessClick is always called
-            ' with index 0.
+            ' explorer, and its inspector is fetched and activated. With neither there is nothing
+            ' to process; else ProcessClick is called with index 0.
             If i Is Nothing Then
                 ea = m_engine.olApp.ActiveExplorer
                 objExInline = ea.ActiveInlineResponse
+                If objExInline Is Nothing Then Exit Sub
                 i = objExInline.GetInspector
                 i.Activate()
 

@@ -236,35 +236,46 @@ EH:
 
 	'Send
 	Private Sub m_olMailItem1_Send(ByRef Cancel As Boolean) Handles m_olMailItem1.Send
-		' Clearing the slot after a send detaches this item's handlers and frees the slot. Cancel
-		' is left unchanged, so the send always goes ahead.
+		' The pending list is resolved while the slot still holds its item. Clearing the slot after
+		' a send detaches this item's handlers and frees the slot. Cancel is left unchanged, so the
+		' send always goes ahead.
+		PurgePendingList()
 		m_olMailItem1 = Nothing
 	End Sub
 	Private Sub m_olMailItem2_Send(ByRef Cancel As Boolean) Handles m_olMailItem2.Send
+		PurgePendingList()
 		m_olMailItem2 = Nothing
 	End Sub
 	Private Sub m_olMailItem3_Send(ByRef Cancel As Boolean) Handles m_olMailItem3.Send
+		PurgePendingList()
 		m_olMailItem3 = Nothing
 	End Sub
 	Private Sub m_olMailItem4_Send(ByRef Cancel As Boolean) Handles m_olMailItem4.Send
+		PurgePendingList()
 		m_olMailItem4 = Nothing
 	End Sub
 	Private Sub m_olMailItem5_Send(ByRef Cancel As Boolean) Handles m_olMailItem5.Send
+		PurgePendingList()
 		m_olMailItem5 = Nothing
 	End Sub
 	Private Sub m_olMailItem6_Send(ByRef Cancel As Boolean) Handles m_olMailItem6.Send
+		PurgePendingList()
 		m_olMailItem6 = Nothing
 	End Sub
 	Private Sub m_olMailItem7_Send(ByRef Cancel As Boolean) Handles m_olMailItem7.Send
+		PurgePendingList()
 		m_olMailItem7 = Nothing
 	End Sub
 	Private Sub m_olMailItem8_Send(ByRef Cancel As Boolean) Handles m_olMailItem8.Send
+		PurgePendingList()
 		m_olMailItem8 = Nothing
 	End Sub
 	Private Sub m_olMailItem9_Send(ByRef Cancel As Boolean) Handles m_olMailItem9.Send
+		PurgePendingList()
 		m_olMailItem9 = Nothing
 	End Sub
 	Private Sub m_olMailItem10_Send(ByRef Cancel As Boolean) Handles m_olMailItem10.Send
+		PurgePendingList()
 		m_olMailItem10 = Nothing
 	End Sub
 

@@ -36,9 +36,8 @@ Partial Public Class CAttachmentSave
                 ' name matching none of the forty slots is passed over.
                 If m_pendingList.Item(i) = "m_olMailItem1" Then
                     LineNum = 6
-                    ' Reading EntryID needs the field to still hold the item. The Close handlers
-                    ' set their field to Nothing, so a pending name for a closed mail slot raises
-                    ' an error here. That error jumps to the handler and ends the loop.
+                    ' Reading EntryID needs the field to still hold the item, so the Close and
+                    ' Send handlers run this before they set their field to Nothing.
                     lEntryID = m_olMailItem1.EntryID
                     ' AddToUserSavedList skips an Entry ID already on the saved list, so an item
                     ' that was also recorded directly by a later write is not added twice.
@@ -297,7 +296,8 @@ ErrHandler:
     '*************************************************************************************
     ' Purpose:  Handles the close request for an item.
     ' Inputs:   olItem -- Outlook Item object initiate a close sequence for.
-    ' Returns:  Always 0 (the item is closed without being saved first)
+    ' Returns:  Always 0 (the item is closed without being saved first; the pending list is
+    '           resolved first)
     '*************************************************************************************
     Private Function CloseItem(ByRef olItem As Object) As Integer
         ' Every path returns 0, which the Close handlers treat as closed by the user: the field is
@@ -311,6 +311,9 @@ ErrHandler:
 
         'Default return value
         CloseItem = 0
+
+        ' The pending names are resolved while the slots, this one too, still hold their items.
+        PurgePendingList()
 
         'Exit this routine
         Exit Function
@@ -472,7 +475,7 @@ ErrHandler:
         'Did we actually close the item?
         If retVal <> 1 Then
             ' Because CloseItem returns 0 on every path, this always runs and frees the slot.
-            ' After this, a pending name for this slot can no longer be resolved.
+            ' CloseItem has already resolved a pending name for this slot.
             m_olMailItem1 = Nothing
         End If
 

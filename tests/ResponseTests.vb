@@ -76,6 +76,23 @@ Public Class ResponseTests
         Assert.Contains("m_olMailItem1", CType(ModuleField("m_pendingList"), Collection(Of String)))
         Perform("send")
         Assert.Null(ModuleField("m_olMailItem1"))
+
+        Perform("select Inbox 1", "reply")
+        Dim reply As OutlookItem = Opened
+        Perform("close")
+        Assert.Contains(reply.EntryID, CType(ModuleField("m_userSavedList"), Collection(Of String)))
+        Assert.Empty(CType(ModuleField("m_pendingList"), Collection(Of String)))
+    End Sub
+
+    <Fact>
+    Public Sub AReplyGoneFromTheReadingPaneBeforeItIsTakenLeavesNothingToDo()
+        SaveMail("report.txt")
+        Dim dialogsShown As Integer = Dialogs.Shown.Count
+        Item(OlDefaultFolders.olFolderInbox).UserRespond("reply")
+        Perform("folders")
+
+        Assert.Equal(dialogsShown, Dialogs.Shown.Count)
+        Assert.Null(Program.Outlook.ActiveInspector())
     End Sub
 
     <Fact>
