@@ -132,6 +132,7 @@ Partial Public Class CAttachmentSave
                                     YesNoPrompt.FileToBeDeletedPath = strPath
                                     Dim result As DialogResult = YesNoPrompt.ShowDialog()
                                     intResponse = YesNoPrompt.Response
+                                    YesNoPrompt.Dispose()
                                 End If
 
                                 If intResponse = 3 Then

@@ -61,10 +61,10 @@ Friend Class frmSavePath
             SaveFileDialog1.FileName = savePath
         End If
 
-        ' The extension is whatever follows the last dot: "report.v2.pdf" gives "pdf". With no
-        ' dot, DefaultExt keeps its previous value.
+        ' The extension is whatever follows the last dot of the file name: "report.v2.pdf" gives
+        ' "pdf". With no dot there, DefaultExt keeps its previous value.
         myCount = InStrRev(savePath, ".")
-        If myCount <> 0 Then
+        If myCount > InStrRev(savePath, "\") Then
             myExtension = Microsoft.VisualBasic.Right(savePath, Len(savePath) - myCount)
             WriteToLog("SaveAs", "File Extension: " + myExtension)
             SaveFileDialog1.DefaultExt = myExtension
