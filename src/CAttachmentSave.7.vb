@@ -186,12 +186,14 @@ Partial Public Class CAttachmentSave
 
 
     ''' <summary>
-    ''' Send only drops the slot reference and never touches Cancel, so the send always proceeds.
+    ''' Send resolves the pending list, then drops the slot reference; it never touches Cancel, so
+    ''' the send always proceeds.
     ''' Clearing the WithEvents field also unhooks the Close handler, so the close logic above does
     ''' not run for a sent item.
     ''' </summary>
     Private Sub m_olPostItem1_Send(ByRef Cancel As Boolean) Handles m_olPostItem1.Send
 
+        PurgePendingList()
         'Free up handle.  
         m_olPostItem1 = Nothing
     End Sub
@@ -200,38 +202,47 @@ Partial Public Class CAttachmentSave
     ''' Same as slot 1. Releasing slot 2 on send stops its Write and Close handlers from firing.
     ''' </summary>
     Private Sub m_olPostItem2_Send(ByRef Cancel As Boolean) Handles m_olPostItem2.Send
+        PurgePendingList()
         m_olPostItem2 = Nothing
     End Sub
 
     Private Sub m_olPostItem3_Send(ByRef Cancel As Boolean) Handles m_olPostItem3.Send
+        PurgePendingList()
         m_olPostItem3 = Nothing
     End Sub
 
     Private Sub m_olPostItem4_Send(ByRef Cancel As Boolean) Handles m_olPostItem4.Send
+        PurgePendingList()
         m_olPostItem4 = Nothing
     End Sub
 
     Private Sub m_olPostItem5_Send(ByRef Cancel As Boolean) Handles m_olPostItem5.Send
+        PurgePendingList()
         m_olPostItem5 = Nothing
     End Sub
 
     Private Sub m_olPostItem6_Send(ByRef Cancel As Boolean) Handles m_olPostItem6.Send
+        PurgePendingList()
         m_olPostItem6 = Nothing
     End Sub
 
     Private Sub m_olPostItem7_Send(ByRef Cancel As Boolean) Handles m_olPostItem7.Send
+        PurgePendingList()
         m_olPostItem7 = Nothing
     End Sub
 
     Private Sub m_olPostItem8_Send(ByRef Cancel As Boolean) Handles m_olPostItem8.Send
+        PurgePendingList()
         m_olPostItem8 = Nothing
     End Sub
 
     Private Sub m_olPostItem9_Send(ByRef Cancel As Boolean) Handles m_olPostItem9.Send
+        PurgePendingList()
         m_olPostItem9 = Nothing
     End Sub
 
     Private Sub m_olPostItem10_Send(ByRef Cancel As Boolean) Handles m_olPostItem10.Send
+        PurgePendingList()
         m_olPostItem10 = Nothing
     End Sub
 
@@ -947,44 +958,54 @@ Partial Public Class CAttachmentSave
     ''' slot's Close and Write handlers.
     ''' </summary>
     Private Sub m_olMeetingItem1_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem1.Send
+        PurgePendingList()
         'Free up handle.
         m_olMeetingItem1 = Nothing
     End Sub
 
     Private Sub m_olMeetingItem2_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem2.Send
+        PurgePendingList()
         m_olMeetingItem2 = Nothing
     End Sub
 
     Private Sub m_olMeetingItem3_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem3.Send
+        PurgePendingList()
         m_olMeetingItem3 = Nothing
     End Sub
 
     Private Sub m_olMeetingItem4_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem4.Send
+        PurgePendingList()
         m_olMeetingItem4 = Nothing
     End Sub
 
     Private Sub m_olMeetingItem5_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem5.Send
+        PurgePendingList()
         m_olMeetingItem5 = Nothing
     End Sub
 
     Private Sub m_olMeetingItem6_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem6.Send
+        PurgePendingList()
         m_olMeetingItem6 = Nothing
     End Sub
 
     Private Sub m_olMeetingItem7_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem7.Send
+        PurgePendingList()
         m_olMeetingItem7 = Nothing
     End Sub
 
     Private Sub m_olMeetingItem8_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem8.Send
+        PurgePendingList()
         m_olMeetingItem8 = Nothing
     End Sub
 
     Private Sub m_olMeetingItem9_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem9.Send
+        PurgePendingList()
         m_olMeetingItem9 = Nothing
 
     End Sub
 
     Private Sub m_olMeetingItem10_Send(ByRef Cancel As Boolean) Handles m_olMeetingItem10.Send
+        PurgePendingList()
         m_olMeetingItem10 = Nothing
     End Sub
 

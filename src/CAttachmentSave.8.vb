@@ -333,33 +333,43 @@ Partial Public Class CAttachmentSave
     ''' unchanged, so the send is never blocked here.
     ''' </summary>
     Private Sub m_olReportItem1_Send(ByRef Cancel As Boolean) Handles m_olReportItem1.Send
+        PurgePendingList()
         m_olReportItem1 = Nothing
     End Sub
     Private Sub m_olReportItem2_Send(ByRef Cancel As Boolean) Handles m_olReportItem2.Send
+        PurgePendingList()
         m_olReportItem2 = Nothing
     End Sub
     Private Sub m_olReportItem3_Send(ByRef Cancel As Boolean) Handles m_olReportItem3.Send
+        PurgePendingList()
         m_olReportItem3 = Nothing
     End Sub
     Private Sub m_olReportItem4_Send(ByRef Cancel As Boolean) Handles m_olReportItem4.Send
+        PurgePendingList()
         m_olReportItem4 = Nothing
     End Sub
     Private Sub m_olReportItem5_Send(ByRef Cancel As Boolean) Handles m_olReportItem5.Send
+        PurgePendingList()
         m_olReportItem5 = Nothing
     End Sub
     Private Sub m_olReportItem6_Send(ByRef Cancel As Boolean) Handles m_olReportItem6.Send
+        PurgePendingList()
         m_olReportItem6 = Nothing
     End Sub
     Private Sub m_olReportItem7_Send(ByRef Cancel As Boolean) Handles m_olReportItem7.Send
+        PurgePendingList()
         m_olReportItem7 = Nothing
     End Sub
     Private Sub m_olReportItem8_Send(ByRef Cancel As Boolean) Handles m_olReportItem8.Send
+        PurgePendingList()
         m_olReportItem8 = Nothing
     End Sub
     Private Sub m_olReportItem9_Send(ByRef Cancel As Boolean) Handles m_olReportItem9.Send
+        PurgePendingList()
         m_olReportItem9 = Nothing
     End Sub
     Private Sub m_olReportItem10_Send(ByRef Cancel As Boolean) Handles m_olReportItem10.Send
+        PurgePendingList()
         m_olReportItem10 = Nothing
     End Sub
 
