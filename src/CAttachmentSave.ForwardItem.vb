@@ -376,7 +376,7 @@ Partial Public Class CAttachmentSave : Implements IModuleAPI
                 aReportItem = Nothing
                 retVal = DisplayFromDrafts(newEntryId)
             End If
-        ElseIf theIndex = m_demoLimit Then
+        ElseIf theIndex = 10 Then
             'my item 10
             If theTypeName = "MailItem" Then
                 ' Same forward, save and reopen order as the stored items above, using the tenth

@@ -164,8 +164,7 @@ EH:
 		Cancel = ProcessClick("MailItem", 9, "Forward")
 	End Sub
 	Private Sub m_olMailItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMailItem10.Forward
-		' Passes m_demoLimit rather than a literal 10, so this value follows the constant.
-		Cancel = ProcessClick("MailItem", m_demoLimit, "Forward")
+		Cancel = ProcessClick("MailItem", 10, "Forward")
 	End Sub
 
 	'Reply
@@ -198,7 +197,7 @@ EH:
 		Cancel = ProcessClick("MailItem", 9, "Reply")
 	End Sub
 	Private Sub m_olMailItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem10.Reply
-		Cancel = ProcessClick("MailItem", m_demoLimit, "Reply")
+		Cancel = ProcessClick("MailItem", 10, "Reply")
 	End Sub
 
 	'ReplyAll
@@ -231,7 +230,7 @@ EH:
 		Cancel = ProcessClick("MailItem", 9, "ReplyToAll")
 	End Sub
 	Private Sub m_olMailItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMailItem10.ReplyAll
-		Cancel = ProcessClick("MailItem", m_demoLimit, "ReplyToAll")
+		Cancel = ProcessClick("MailItem", 10, "ReplyToAll")
 	End Sub
 
 	'Send

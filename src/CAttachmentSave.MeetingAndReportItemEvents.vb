@@ -253,8 +253,7 @@ Partial Public Class CAttachmentSave
         Cancel = ProcessClick("ReportItem", 9, "Forward")
     End Sub
     Private Sub m_olReportItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olReportItem10.Forward
-        ' The index comes from m_demoLimit rather than a literal 10; both are 10 as declared.
-        Cancel = ProcessClick("ReportItem", m_demoLimit, "Forward")
+        Cancel = ProcessClick("ReportItem", 10, "Forward")
     End Sub
 
 
@@ -289,7 +288,7 @@ Partial Public Class CAttachmentSave
         Cancel = ProcessClick("ReportItem", 9, "Reply")
     End Sub
     Private Sub m_olReportItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem10.Reply
-        Cancel = ProcessClick("ReportItem", m_demoLimit, "Reply")
+        Cancel = ProcessClick("ReportItem", 10, "Reply")
     End Sub
 
 
@@ -325,7 +324,7 @@ Partial Public Class CAttachmentSave
         Cancel = ProcessClick("ReportItem", 9, "ReplyToAll")
     End Sub
     Private Sub m_olReportItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olReportItem10.ReplyAll
-        Cancel = ProcessClick("ReportItem", m_demoLimit, "ReplyToAll")
+        Cancel = ProcessClick("ReportItem", 10, "ReplyToAll")
     End Sub
 
     ''' <summary>

@@ -324,7 +324,7 @@ Error_Handler:
                 lineNo = 8
                 Call HandleDeletedItemsFolderAdd(item)
             Else
-                lineNo = m_demoLimit
+                lineNo = 10
                 Call HandleUserItemsFolderAdd(item, folderEntryId, folderStoreId)
             End If
             System.GC.Collect()

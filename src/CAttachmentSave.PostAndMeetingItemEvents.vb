@@ -37,7 +37,7 @@ Partial Public Class CAttachmentSave
     'COMMENTS: Outlook Event handler to handle any email forwarding. Starts
     'the processing or warning.
     Private Sub m_olPostItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olPostItem10.Forward
-        Cancel = Me.ProcessClick("PostItem", m_demoLimit, "Forward")
+        Cancel = Me.ProcessClick("PostItem", 10, "Forward")
 
     End Sub
 
@@ -109,7 +109,7 @@ Partial Public Class CAttachmentSave
     'Starts the processing or warning.
     Private Sub m_olPostItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem10.Reply
 
-        Cancel = Me.ProcessClick("PostItem", m_demoLimit, "Reply")
+        Cancel = Me.ProcessClick("PostItem", 10, "Reply")
     End Sub
 
     'COMMENTS: Outlook Event handler to handle any email reply to all.
@@ -181,7 +181,7 @@ Partial Public Class CAttachmentSave
     'Starts the processing or warning.
     Private Sub m_olPostItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olPostItem10.ReplyAll
 
-        Cancel = Me.ProcessClick("PostItem", m_demoLimit, "ReplyToAll")
+        Cancel = Me.ProcessClick("PostItem", 10, "ReplyToAll")
     End Sub
 
 
@@ -820,7 +820,7 @@ Partial Public Class CAttachmentSave
     'Starts the processing or warning.
     Private Sub m_olMeetingItem10_Forward(ByVal Forward As Object, ByRef Cancel As Boolean) Handles m_olMeetingItem10.Forward
 
-        Cancel = Me.ProcessClick("MeetingItem", m_demoLimit, "Forward")
+        Cancel = Me.ProcessClick("MeetingItem", 10, "Forward")
     End Sub
 
 
@@ -886,7 +886,7 @@ Partial Public Class CAttachmentSave
     'COMMENTS: Outlook Event handler to handle any email reply. Starts the processing or warning.
     Private Sub m_olMeetingItem10_Reply(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMeetingItem10.Reply
 
-        Cancel = Me.ProcessClick("MeetingItem", m_demoLimit, "Reply")
+        Cancel = Me.ProcessClick("MeetingItem", 10, "Reply")
     End Sub
 
     'COMMENTS: Outlook Event handler to handle any email reply to all. Starts the processing or warning.
@@ -948,7 +948,7 @@ Partial Public Class CAttachmentSave
     'COMMENTS: Outlook Event handler to handle any email reply to all. Starts the processing or warning.
     Private Sub m_olMeetingItem10_ReplyAll(ByVal Response As Object, ByRef Cancel As Boolean) Handles m_olMeetingItem10.ReplyAll
 
-        Cancel = Me.ProcessClick("MeetingItem", m_demoLimit, "ReplyToAll")
+        Cancel = Me.ProcessClick("MeetingItem", 10, "ReplyToAll")
     End Sub
 
 

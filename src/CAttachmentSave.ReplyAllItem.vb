@@ -290,11 +290,7 @@ Partial Public Class CAttachmentSave
                 tmpReport = Nothing
             End If
             'REPLY #10
-        ElseIf theIndex = m_demoLimit Then
-            ' Slot 10 is reached when theIndex equals m_demoLimit, not the literal 10. If
-            ' m_demoLimit were 1 through 9, the earlier branch for that number would win and the
-            ' slot 10 fields would never be read. If it were any other value, that value, not 10,
-            ' would select the slot 10 fields.
+        ElseIf theIndex = 10 Then
             If theTypeName = "MailItem" Then
                 Dim tmpMail As Outlook.MailItem = m_olMailItem10.ReplyAll
                 JustEraseLinks(tmpMail)

@@ -10,7 +10,7 @@ Partial Public Class CAttachmentSave
 
     ''' <summary>
     ''' Runs one of two actions. Index 0 erases links in the item open in the current inspector and
-    ''' saves it. Indexes 1 to 9, and m_demoLimit, open a reply to the remembered item of that slot
+    ''' saves it. Indexes 1 to 10 open a reply to the remembered item of that slot
     ''' whose type matches theTypeName. Returns True on success and False after an error has been
     ''' shown.
     ''' </summary>
@@ -281,7 +281,7 @@ Partial Public Class CAttachmentSave
                 olReportItem.Display()
                 olReportItem = Nothing
             End If
-        ElseIf theIndex = m_demoLimit Then
+        ElseIf theIndex = 10 Then
             If theTypeName = "MailItem" Then
                 olMailItem = m_olMailItem10.Reply
                 JustEraseLinks(olMailItem)
