@@ -90,9 +90,9 @@ Public Module AttachmentSaveRoutines
     Public Const m_responseYes As Integer = 3
     Public Const m_responseYesToAll As Integer = 4
 
-    Public Const m_oldOldHotkeyKeystroke As String = "OldHotkeyKeystroke"
+    Public Const m_prefOldHotkeyKeystroke As String = "OldHotkeyKeystroke"
 
-    Public Const m_semiButtonClicked As String = "ButtonClicked"
+    Public Const m_prefButtonClicked As String = "ButtonClicked"
     Public Const m_msgRefreshButton As String = "RefreshButton"
     Public Const m_msgRefreshHotkey As String = "RefreshHotkey"
 
@@ -139,7 +139,7 @@ Public Module AttachmentSaveRoutines
     '   -1 = error
     '   0 = no attachments saved
     '   1 = one or more attachments saved
-    Public Function CheckForAttachments(ByRef olItem As Object, ByRef saveAllAttachments As Integer, ByRef postProcessing As Integer, ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef readOnly_Renamed As Integer, ByRef savePath As String, Optional ByRef calledFromSend As Boolean = False) As Integer
+    Public Function CheckForAttachments(ByRef olItem As Object, ByRef saveAllAttachments As Integer, ByRef postProcessing As Integer, ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef readWrite As Integer, ByRef savePath As String, Optional ByRef calledFromSend As Boolean = False) As Integer
         Dim saveBySubject, saveByFrom, saveBySize, saveByName, saveByDate As Integer
         Dim textSubject, textFrom, errDescription, textFileName, textDate As String
         Dim emailSaveAllWanted, saveAttachmentsWanted As Integer
@@ -227,7 +227,7 @@ Public Module AttachmentSaveRoutines
                             textDate = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefReceivedDate, "30 days")
 
                             foundError = 14
-                            resetFlag = CheckSave(olItem, savePath, saveBySubject, textSubject, saveByFrom, textFrom, saveByName, textFileName, saveBySize, textFileSize, saveByDate, textDate, errorPrompt:=errorPrompt, addURL:=addURL, removeAttachment:=removeAttachment, deleteAttachment:=saveDeleteAttachment, readOnly_Renamed:=readOnly_Renamed, checkForEmail:=False)
+                            resetFlag = CheckSave(olItem, savePath, saveBySubject, textSubject, saveByFrom, textFrom, saveByName, textFileName, saveBySize, textFileSize, saveByDate, textDate, errorPrompt:=errorPrompt, addURL:=addURL, removeAttachment:=removeAttachment, deleteAttachment:=saveDeleteAttachment, readWrite:=readWrite, checkForEmail:=False)
                         End If
                     End If
 
@@ -238,7 +238,7 @@ Public Module AttachmentSaveRoutines
                             addURL = 0
                         End If
 
-                        attachmentsSaved = SaveAttachments(olItem, errorPrompt:=errorPrompt, addURL:=addURL, removeAttachment:=saveRemoveAttachment, deleteAttachment:=saveDeleteAttachment, readOnly_Renamed:=readOnly_Renamed, rawPath:=savePath)
+                        attachmentsSaved = SaveAttachments(olItem, errorPrompt:=errorPrompt, addURL:=addURL, removeAttachment:=saveRemoveAttachment, deleteAttachment:=saveDeleteAttachment, readWrite:=readWrite, rawPath:=savePath)
 
                         foundError = 36
                         If postProcessing = m_optPostProcessing_read Then ' always marked as read
@@ -302,11 +302,11 @@ ErrorHandler:
         Else
             Dim textSubject, textFrom As String
             Dim saveBySubject, saveBySize, saveByName, saveByDate As Integer
-            Dim numFolders, sendAsEmail, folderEntryId As Integer
+            Dim errorPrompt, addURL, removeAttachment As Integer
             Dim saveByFrom As Integer
             Dim textFileSize As Integer
             Dim textFileName, textDate As String
-            Dim startCount, emailSaveAllWanted As Integer
+            Dim deleteAttachment, readWrite As Integer
 
             saveBySubject = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefSubjectLineEnabled, "0"))
             saveByName = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefAttachmentNameEnabled, "0"))
@@ -323,13 +323,13 @@ ErrorHandler:
             textFileSize = CInt(("0" & GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefAttachmentSize, CStr(0))))
             textDate = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefReceivedDate, "30 days")
 
-            numFolders = 0
-            sendAsEmail = 0
-            folderEntryId = 0
-            startCount = 0
-            emailSaveAllWanted = 0
+            errorPrompt = 0
+            addURL = 0
+            removeAttachment = 0
+            deleteAttachment = 0
+            readWrite = 0
 
-            saveAll = CheckSave(olItem, savePath, saveBySubject, textSubject, saveByFrom, textFrom, saveByName, textFileName, saveBySize, textFileSize, saveByDate, textDate, errorPrompt:=numFolders, addURL:=sendAsEmail, removeAttachment:=folderEntryId, deleteAttachment:=startCount, readOnly_Renamed:=emailSaveAllWanted, checkForEmail:=True)
+            saveAll = CheckSave(olItem, savePath, saveBySubject, textSubject, saveByFrom, textFrom, saveByName, textFileName, saveBySize, textFileSize, saveByDate, textDate, errorPrompt:=errorPrompt, addURL:=addURL, removeAttachment:=removeAttachment, deleteAttachment:=deleteAttachment, readWrite:=readWrite, checkForEmail:=True)
 
         End If
 
@@ -337,7 +337,7 @@ ErrorHandler:
             saveAll = False
             Dim emailType As Integer
             Dim fileName As String
-            Dim renameItWould As String
+            Dim validFileName As String
             Dim mailExtension As String = ""
             Dim mailPath As String = ""
             Dim mailFormatIndex As Outlook.OlSaveAsType
@@ -370,7 +370,7 @@ ErrorHandler:
 
             If saveAll Then
                 fileName = CStr(olItem.subject)
-                renameItWould = CYSUtil.YSUtil_MakeValidFileName(fileName)
+                validFileName = CYSUtil.YSUtil_MakeValidFileName(fileName)
 
                 autoSaved = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefAutomaticRename, "1"))
 
@@ -390,7 +390,7 @@ ErrorHandler:
                         savePath = savePath & "\"
                     End If
 
-                    mailPath = savePath & renameItWould & mailExtension
+                    mailPath = savePath & validFileName & mailExtension
                 End If
 
                 WriteToLog("SaveEmail", "Saving to " & mailPath)
@@ -439,7 +439,7 @@ ErrorHandler:
 
             If saveAll Then
                 fileName = CStr(olItem.subject)
-                renameItWould = CYSUtil.YSUtil_MakeValidFileName(fileName)
+                validFileName = CYSUtil.YSUtil_MakeValidFileName(fileName)
 
                 autoSaved = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefAutomaticRename, "1"))
 
@@ -459,7 +459,7 @@ ErrorHandler:
                         savePath = savePath & "\"
                     End If
 
-                    mailPath = savePath & renameItWould & mailExtension
+                    mailPath = savePath & validFileName & mailExtension
                 End If
 
                 WriteToLog("SaveEmail", "Saving 2nd to " & mailPath)
@@ -494,7 +494,7 @@ ErrorHandler:
         Dim keywords As String
         Dim overwriteWanted As Integer
         Dim path As String
-        Dim renameItWould As String
+        Dim subject As String
         Dim renameEmailWanted As Integer
         Dim errLine As Integer
         Dim newMailFileName As String
@@ -584,8 +584,8 @@ ErrorHandler:
                 End If
 
                 errLine = 10
-                renameItWould = olMailItem.Subject
-                fileName = CYSUtil.YSUtil_MakeValidFileName(renameItWould)
+                subject = olMailItem.Subject
+                fileName = CYSUtil.YSUtil_MakeValidFileName(subject)
 
                 endPos = Len(keywords)
                 Const maxLen As Integer = 128 - 1
@@ -628,21 +628,21 @@ ErrorHandler:
                     Dim iCtr As Integer = 1
                     If CYSUtil.YSUtil_FileExists(newMailFileName) Then
                         Do While My.Computer.FileSystem.FileExists(newMailFileName)
-                            Dim fTmp2 As String
+                            Dim sFileName As String
                             Dim ePos As Integer
                             Dim sNameWithoutExt As String
                             Dim sJustExt As String
                             ' %path%appname-#.ext
                             ' Increment file name with a number before the extension, if there is one -- i.e. change test.pdf to test-1.pdf
                             ' This will preserve a date extension, which is usually found at the end of the filename
-                            fTmp2 = saveFileName & theExtension
-                            ePos = InStrRev(fTmp2, ".")
+                            sFileName = saveFileName & theExtension
+                            ePos = InStrRev(sFileName, ".")
 
                             If ePos = 0 Then
                                 newMailFileName = path & saveFileName & "-" & iCtr
                             Else
-                                sNameWithoutExt = Mid$(fTmp2, 1, ePos - 1)
-                                sJustExt = Mid$(fTmp2, ePos, Len(fTmp2) - ePos + 1)
+                                sNameWithoutExt = Mid$(sFileName, 1, ePos - 1)
+                                sJustExt = Mid$(sFileName, ePos, Len(sFileName) - ePos + 1)
                                 newMailFileName = path & sNameWithoutExt & "-" & iCtr & sJustExt
                             End If
 
@@ -675,8 +675,8 @@ ErrorHandler:
                 End If
 
                 errLine = 30
-                renameItWould = olMailItem.Subject
-                fileName = CYSUtil.YSUtil_MakeValidFileName(renameItWould)
+                subject = olMailItem.Subject
+                fileName = CYSUtil.YSUtil_MakeValidFileName(subject)
 
                 ' If the message file name is too long, chop the end off anything longer than 128 characters
                 Const maxLen As Integer = 128 - 1
@@ -697,21 +697,21 @@ ErrorHandler:
                     Dim iCtr As Integer = 1
                     If CYSUtil.YSUtil_FileExists(newMailFileName) Then
                         Do While My.Computer.FileSystem.FileExists(newMailFileName)
-                            Dim fTmp2 As String
+                            Dim sFileName As String
                             Dim ePos As Integer
                             Dim sNameWithoutExt As String
                             Dim sJustExt As String
                             ' %path%appname-#.ext
                             ' Increment file name with a number before the extension, if there is one -- i.e. change test.pdf to test-1.pdf
                             ' This will preserve a date extension, which is usually found at the end of the filename
-                            fTmp2 = saveFileName
-                            ePos = InStrRev(fTmp2, ".")
+                            sFileName = saveFileName
+                            ePos = InStrRev(sFileName, ".")
 
                             If ePos = 0 Then
                                 newMailFileName = path & saveFileName & "-" & iCtr
                             Else
-                                sNameWithoutExt = Mid$(fTmp2, 1, ePos - 1)
-                                sJustExt = Mid$(fTmp2, ePos, Len(fTmp2) - ePos + 1)
+                                sNameWithoutExt = Mid$(sFileName, 1, ePos - 1)
+                                sJustExt = Mid$(sFileName, ePos, Len(sFileName) - ePos + 1)
                                 newMailFileName = path & sNameWithoutExt & "-" & iCtr & sJustExt
                             End If
 
@@ -737,7 +737,7 @@ ErrorHandler:
     End Function
 
 
-    Private Function CheckSave(ByRef olItem As Object, ByRef path As String, ByRef saveBySubjectEnabled As Integer, ByRef textSubject As String, ByRef saveByFromEnabled As Integer, ByRef textFrom As String, ByRef saveByNameEnabled As Integer, ByRef textFileName As String, ByRef saveBySizeEnabled As Integer, ByRef textFileSize As Integer, ByRef saveByDateEnabled As Integer, ByRef textDate As String, ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readOnly_Renamed As Integer, Optional ByRef checkForEmail As Boolean = False) As Boolean
+    Private Function CheckSave(ByRef olItem As Object, ByRef path As String, ByRef saveBySubjectEnabled As Integer, ByRef textSubject As String, ByRef saveByFromEnabled As Integer, ByRef textFrom As String, ByRef saveByNameEnabled As Integer, ByRef textFileName As String, ByRef saveBySizeEnabled As Integer, ByRef textFileSize As Integer, ByRef saveByDateEnabled As Integer, ByRef textDate As String, ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readWrite As Integer, Optional ByRef checkForEmail As Boolean = False) As Boolean
 
         Dim attachment As Object
         Dim attachmentItem As Object
@@ -924,7 +924,7 @@ ErrorHandler:
                             attachmentOK = True
                         Else
                             attachmentItem = attachment
-                            SaveAttachment(olItem, attachmentItem, errorPrompt, addURL, removeAttachment:=removeAttachment, deleteAttachment:=deleteAttachment, readOnly_Renamed:=readOnly_Renamed, path:=path, realAttachments:=oRealAtt, attachmentIndex:=i)
+                            SaveAttachment(olItem, attachmentItem, errorPrompt, addURL, removeAttachment:=removeAttachment, deleteAttachment:=deleteAttachment, readWrite:=readWrite, path:=path, realAttachments:=oRealAtt, attachmentIndex:=i)
                             attachmentItem = Nothing
 
                             result = True
@@ -964,7 +964,7 @@ ErrorHandler:
                                 WriteToLog("CheckSave", "Attachment Size passed")
 
                                 attachmentItem = attachment
-                                SaveAttachment(olItem, attachmentItem, errorPrompt, addURL, removeAttachment:=removeAttachment, deleteAttachment:=deleteAttachment, readOnly_Renamed:=readOnly_Renamed, path:=path, realAttachments:=oRealAtt, attachmentIndex:=i)
+                                SaveAttachment(olItem, attachmentItem, errorPrompt, addURL, removeAttachment:=removeAttachment, deleteAttachment:=deleteAttachment, readWrite:=readWrite, path:=path, realAttachments:=oRealAtt, attachmentIndex:=i)
                                 attachmentItem = Nothing
 
                                 result = True
@@ -1116,7 +1116,7 @@ ErrorHandler:
 
     ' //////////////////////////////////////////
     ' //////////////////////////////////////////
-    Private Function SaveAttachments(ByRef olItem As Object, ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readOnly_Renamed As Integer, ByRef rawPath As String) As Boolean
+    Private Function SaveAttachments(ByRef olItem As Object, ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readWrite As Integer, ByRef rawPath As String) As Boolean
         Dim i As Integer
         Dim errDescription As String
         Dim result As Integer
@@ -1195,7 +1195,7 @@ ErrorHandler:
             End If
 
             errLine = 16
-            result = SaveAttachment(olMailItem, attachment, errorPrompt, addURL, removeAttachment:=removeAttachment, deleteAttachment:=deleteAttachment, readOnly_Renamed:=readOnly_Renamed, path:=path, realAttachments:=oRealAtt, attachmentIndex:=i)
+            result = SaveAttachment(olMailItem, attachment, errorPrompt, addURL, removeAttachment:=removeAttachment, deleteAttachment:=deleteAttachment, readWrite:=readWrite, path:=path, realAttachments:=oRealAtt, attachmentIndex:=i)
 
             ' A result of 0 means the user cancelled or saving failed: stop processing
             errLine = 18
@@ -1277,8 +1277,8 @@ ErrorHandler:
         Dim pathWanted As String
         Dim senderName As String
         Dim senderAddress As String
-        Dim wordOne As String
-        Dim wordTwo As String
+        Dim namePart As String
+        Dim extensionPart As String
         Dim errLine As Integer
         Dim lastPeriod As Integer
         Dim iCtr As Integer
@@ -1385,10 +1385,10 @@ ErrorHandler:
         If lastPeriod = 0 Then 'no extension
             keywords = Replace(keywords, attachmentNameKeyword, fileNameWanted, , , CompareMethod.Text)
         Else ' has an extension
-            wordOne = Mid$(fileNameWanted, 1, lastPeriod - 1)
-            wordOne = Replace(keywords, attachmentNameKeyword, wordOne, , , CompareMethod.Text)
-            wordTwo = Mid$(fileNameWanted, lastPeriod, Len(fileNameWanted) - lastPeriod + 1)
-            keywords = wordOne & wordTwo
+            namePart = Mid$(fileNameWanted, 1, lastPeriod - 1)
+            namePart = Replace(keywords, attachmentNameKeyword, namePart, , , CompareMethod.Text)
+            extensionPart = Mid$(fileNameWanted, lastPeriod, Len(fileNameWanted) - lastPeriod + 1)
+            keywords = namePart & extensionPart
         End If
 
         WriteToLog("AutomaticallyRename", "B) Rename to " & keywords)
@@ -1444,9 +1444,9 @@ ErrorHandler:
                         If lastPeriod = 0 Then
                             pathName = pathWanted & separator & fileNameWanted & "-" & iCtr
                         Else
-                            wordOne = Mid$(fileNameTemp, 1, lastPeriod - 1)
-                            wordTwo = Mid$(fileNameTemp, lastPeriod, Len(fileNameTemp) - lastPeriod + 1)
-                            pathName = pathWanted & separator & wordOne & "-" & iCtr & wordTwo
+                            namePart = Mid$(fileNameTemp, 1, lastPeriod - 1)
+                            extensionPart = Mid$(fileNameTemp, lastPeriod, Len(fileNameTemp) - lastPeriod + 1)
+                            pathName = pathWanted & separator & namePart & "-" & iCtr & extensionPart
                         End If
 
                         iCtr = iCtr + 1
@@ -1473,7 +1473,7 @@ ErrorHandler:
 
     ' //////////////////////////////////////////
     ' //////////////////////////////////////////
-    Private Function SaveAttachment(ByRef olMailItem As Object, ByRef olAttachmentItem As Object, ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readOnly_Renamed As Integer, ByRef path As String, Optional ByVal realAttachments As CRealAttachments = Nothing, Optional ByVal attachmentIndex As Integer = -1) As Integer
+    Private Function SaveAttachment(ByRef olMailItem As Object, ByRef olAttachmentItem As Object, ByRef errorPrompt As Integer, ByRef addURL As Integer, ByRef removeAttachment As Integer, ByRef deleteAttachment As Integer, ByRef readWrite As Integer, ByRef path As String, Optional ByVal realAttachments As CRealAttachments = Nothing, Optional ByVal attachmentIndex As Integer = -1) As Integer
         Dim fileName As String
         Dim errDescription As String
         Dim pathName As String
@@ -1481,7 +1481,7 @@ ErrorHandler:
         Dim excludeList As String
         Dim excludeFile As Boolean
         Dim attrib As Integer
-        Dim zero As Integer
+        Dim lastDigit As Integer
         Dim yesNo As MsgBoxResult
         Dim reply As Boolean
         Dim errLine As Integer
@@ -1546,15 +1546,15 @@ ErrorHandler:
             End If
 
             Dim autoSaved As Integer
-            Dim namedPipeSemiFlag As Integer
+            Dim buttonClicked As Integer
             Dim renameWanted As Integer
 
             errLine = 430
-            namedPipeSemiFlag = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_semiButtonClicked, "0"))
+            buttonClicked = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefButtonClicked, "0"))
             autoSaved = CInt(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_prefOptionalRenameWanted, "0"))
-            WriteToLog("SaveAttachment", "ButtonClicked: " & namedPipeSemiFlag & "; OptionalRenameWanted: " & autoSaved)
+            WriteToLog("SaveAttachment", "ButtonClicked: " & buttonClicked & "; OptionalRenameWanted: " & autoSaved)
 
-            If autoSaved <> 0 And namedPipeSemiFlag <> 0 Then
+            If autoSaved <> 0 And buttonClicked <> 0 Then
 
                 errLine = 431
                 fileName = AutomaticallyRename(olMailItem, fileName)
@@ -1664,13 +1664,13 @@ ErrorHandler:
 
             reply = ManipulateFileTime.ChangeDateTo(pathName, CStr(myDate))
 
-            If readOnly_Renamed = m_optReadWrite_noChange Then
+            If readWrite = m_optReadWrite_noChange Then
                 'No manipulation necessary
-            ElseIf readOnly_Renamed = m_optReadWrite_readOnly Then
+            ElseIf readWrite = m_optReadWrite_readOnly Then
                 errLine = 10
                 attrib = GetFileAttributes(pathName)
-                zero = Right(CStr(attrib), 1)
-                If zero = 1 Or zero = 3 Or zero = 5 Or zero = 7 Or zero = 9 Then
+                lastDigit = Right(CStr(attrib), 1)
+                If lastDigit = 1 Or lastDigit = 3 Or lastDigit = 5 Or lastDigit = 7 Or lastDigit = 9 Then
                     ' already read only
                 Else
                     errLine = 12
@@ -1679,11 +1679,11 @@ ErrorHandler:
                     SetFileAttributes(pathName, attrib + 1)
                 End If
                 errLine = 14
-            ElseIf readOnly_Renamed = m_optReadWrite_readWrite Then
+            ElseIf readWrite = m_optReadWrite_readWrite Then
                 errLine = 16
                 attrib = GetFileAttributes(pathName)
-                zero = Right(CStr(attrib), 1)
-                If zero = 0 Or zero = 2 Or zero = 4 Or zero = 6 Or zero = 8 Then
+                lastDigit = Right(CStr(attrib), 1)
+                If lastDigit = 0 Or lastDigit = 2 Or lastDigit = 4 Or lastDigit = 6 Or lastDigit = 8 Then
                     ' already read+write enabled
                 Else
                     errLine = 18
