@@ -50,7 +50,7 @@ Partial Public Class CAttachmentSave
             If showButtonExplorer Then
                 Dim olExplorer As Explorer
                 olExplorer = CType(m_engine.olApp, Application).ActiveExplorer()
-                m_engine.YSAddButtonExplorer(Me, 1, 160, m_explorerToolTip, True, olExplorer, "AttachmentSave", "")
+                m_engine.YSAddButtonExplorer(Me, m_explorerAttachmentSaveButtonId, 160, m_explorerToolTip, True, olExplorer, "AttachmentSave", "")
                 olExplorer = Nothing
             End If
         End If
@@ -236,7 +236,7 @@ Error_Handler:
 
     Private Function YSButtonAction(ByRef buttonId As Integer, ByRef CancelDefault As Boolean) As Integer Implements IModuleAPI.YSButtonAction
         On Error GoTo Error_Handler
-        If buttonId = 1 Then
+        If buttonId = m_explorerAttachmentSaveButtonId Then
             m_engine.YSSendMessageToModule("EngineQueue", "AttachmentSave; Status:Busy")
             Call AttachmentSaveClick()
             m_engine.YSSendMessageToModule("EngineQueue", "AttachmentSave; Status:Ready")
