@@ -47,9 +47,9 @@ Partial Public Class CAttachmentSave
                 NextPosition = 0
 
                 ' Get Message Format from Editor
-                Dim sef As New CEditorFormat
-                Dim strMessageFormat As String = sef.GetEditorFormat(item)
-                sef = Nothing
+                Dim objEditorFormat As New CEditorFormat
+                Dim strMessageFormat As String = objEditorFormat.GetEditorFormat(item)
+                objEditorFormat = Nothing
 
                 Dim mailInfo As Object = CreateObject("SSOutlook.SSSafeMailItem")
                 mailInfo.item = item

@@ -23,25 +23,25 @@ Partial Public Class CAttachmentSave
 
         'THIS CAN BE Reply/ReplyAll
         If theIndex = 0 Then
-            Dim nextOlApp As Outlook.Application = m_engine.olApp
-            Dim nextOlInspector As Outlook.Inspector
-            Dim nextOlExplorer As Outlook.Explorer
+            Dim olApp As Outlook.Application = m_engine.olApp
+            Dim olInspector As Outlook.Inspector
+            Dim olExplorer As Outlook.Explorer
 
             ' A separately opened item window takes precedence over a reply being composed in the
             ' reading pane.
-            nextOlInspector = nextOlApp.ActiveInspector
+            olInspector = olApp.ActiveInspector
 
-            If (nextOlInspector Is Nothing) = True Then
-                nextOlExplorer = m_engine.olApp.ActiveExplorer
+            If (olInspector Is Nothing) = True Then
+                olExplorer = m_engine.olApp.ActiveExplorer
                 ' Option Strict Off lets GetInspector be called late-bound on the inline response
                 ' object.
-                Dim nextOlInline As Object = nextOlExplorer.ActiveInlineResponse
-                nextOlInspector = nextOlInline.GetInspector
+                Dim objInline As Object = olExplorer.ActiveInlineResponse
+                olInspector = objInline.GetInspector
             End If
 
             ' For index 0, theTypeName is ignored and the type is read from the item itself.
-            Dim tmpItem As Object = nextOlInspector.CurrentItem
-            nextOlInspector.Activate()
+            Dim tmpItem As Object = olInspector.CurrentItem
+            olInspector.Activate()
 
             ' The type name is compared with exact strings. Any other item type, such as an
             ' appointment, is left unchanged and is not saved.

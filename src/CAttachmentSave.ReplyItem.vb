@@ -20,7 +20,7 @@ Partial Public Class CAttachmentSave
         ' handler, which shows the message and skips the remaining steps.
         On Error GoTo ErrHandler
 
-        Dim objXXXItem As Object
+        Dim objItem As Object
         Dim strType As String
 
         Dim olMailItem As Outlook.MailItem
@@ -40,42 +40,42 @@ Partial Public Class CAttachmentSave
             ' that goes to the handler.
             If olInspector Is Nothing Then
                 olExplorer = m_engine.olApp.ActiveExplorer
-                objXXXItem = olExplorer.ActiveInlineResponse
-                olInspector = objXXXItem.GetInspector
+                objItem = olExplorer.ActiveInlineResponse
+                olInspector = objItem.GetInspector
             End If
             ' CurrentItem is read after the fallback so both paths end with the same inspector and
             ' item.
-            objXXXItem = olInspector.CurrentItem
+            objItem = olInspector.CurrentItem
             ' The inspector is brought forward before the item is changed and saved.
             olInspector.Activate()
-            strType = OutlookTypeName(objXXXItem)
+            strType = OutlookTypeName(objItem)
             ' Only these four type names are handled. Any other item is left untouched, and the
             ' function still returns True.
             If strType = "MailItem" Then
-                olMailItem = objXXXItem
+                olMailItem = objItem
                 JustEraseLinks(olMailItem)
                 ' Save stores the erased links on the existing item, whereas the reply branches
                 ' only display a new draft.
                 olMailItem.Save()
                 olMailItem = Nothing
             ElseIf strType = "PostItem" Then
-                olPostItem = objXXXItem
+                olPostItem = objItem
                 JustEraseLinks(olPostItem)
                 olPostItem.Save()
                 olPostItem = Nothing
             ElseIf strType = "MeetingItem" Then
-                olMeetingItem = objXXXItem
+                olMeetingItem = objItem
                 JustEraseLinks(olMeetingItem)
                 olMeetingItem.Save()
                 olMeetingItem = Nothing
             ElseIf strType = "ReportItem" Then
-                olReportItem = objXXXItem
+                olReportItem = objItem
                 JustEraseLinks(olReportItem)
                 olReportItem.Save()
                 olReportItem = Nothing
             End If
             ' The references are cleared here so the item is no longer held once the edit is done.
-            objXXXItem = Nothing
+            objItem = Nothing
         ElseIf theIndex = 1 Then
             ' Each slot keeps a separate field per type. theTypeName picks which of the four
             ' fields is read, so it must match the type stored in that slot.

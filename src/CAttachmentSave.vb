@@ -138,7 +138,7 @@ Partial Public Class CAttachmentSave
     Private m_ProcessClickType As String
     Private m_ProcessClickAction As String
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         m_engine = Nothing
 
         YSShutdown()
@@ -178,7 +178,6 @@ Partial Public Class CAttachmentSave
 
     Private Function YSStartup(ByRef Engine As Object) As Integer Implements IModuleAPI.YSStartup
 
-        On Error GoTo ErrorHandler
         On Error GoTo ErrorHandler
 
         CYSUtil.YSUtil_LoadLanguageStrings(m_langStrings, "AttachmentSave")
