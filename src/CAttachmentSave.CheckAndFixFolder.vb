@@ -10,11 +10,11 @@ Partial Public Class CAttachmentSave
 
     ''' <summary>
     ''' Checks that a remembered folder still exists at FullPath. The folder is matched by its
-    ''' EntryID and StoreID together. On a move, the new IDs are written into myFolder and FitIt
-    ''' is set. FitIt is only ever set to True here, never cleared, so the caller must start it
+    ''' EntryID and StoreID together. On a move, the new IDs are written into myFolder and FixedIt
+    ''' is set. FixedIt is only ever set to True here, never cleared, so the caller must start it
     ''' at False. olApp must be supplied on any call made while no session exists yet.
     ''' </summary>
-    Public Function CheckAndFixFolder(ByRef myFolder As ElnetoShared.CFolder, ByRef FitIt As Boolean, ByVal FullPath As String, Optional ByVal olApp As Microsoft.Office.Interop.Outlook.Application = Nothing) As Boolean
+    Public Function CheckAndFixFolder(ByRef myFolder As ElnetoShared.CFolder, ByRef FixedIt As Boolean, ByVal FullPath As String, Optional ByVal olApp As Microsoft.Office.Interop.Outlook.Application = Nothing) As Boolean
         Dim myNS As Microsoft.Office.Interop.Outlook.NameSpace
         Dim rdoFolder As Redemption.RDOFolder
 
@@ -43,7 +43,7 @@ Partial Public Class CAttachmentSave
                     YSUtil_MsgBox("Folder " + FullPath + " fixed.", MsgBoxResult.Ok, "AttachmentSave.CheckAndFixFolder")
                     myFolder.EntryId = rdoFolder.EntryID
                     myFolder.StoreId = rdoFolder.StoreID
-                    FitIt = True
+                    FixedIt = True
                 End If
             End If
         Else
@@ -57,7 +57,7 @@ Partial Public Class CAttachmentSave
             MessageBox.Show("Folder " + FullPath + " missing.", "Folder Path Not found", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End If
         ' This is also reached after a repair, so False only means the folder was not found
-        ' unchanged. The caller reads FitIt to learn whether myFolder was rewritten and needs
+        ' unchanged. The caller reads FixedIt to learn whether myFolder was rewritten and needs
         ' saving.
         CheckAndFixFolder = False
         Exit Function

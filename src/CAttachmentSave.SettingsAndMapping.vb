@@ -223,8 +223,7 @@ ErrHandler:
         ' The name is read once and cached. The "Machine" fallback never matches the reference
         ' host name, so error messages still show.
         If m_machineName = "" Then
-            Dim strName As String = My.Computer.Name
-            m_machineName = strName
+            m_machineName = My.Computer.Name
         End If
         Return m_machineName
 ErrHandler:

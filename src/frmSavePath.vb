@@ -35,25 +35,25 @@ Friend Class frmSavePath
         Dim myPath, myFileName, myExtension, splitFilePath As String
         Dim myCount As Integer
         Dim myResult As MsgBoxResult
-        Dim appTitle As String
+        Dim mruPath As String
 
         SaveAs = ""
         ' Holds the folder last saved to, or "" if nothing has been saved yet.
-        appTitle = GetSetting(YSUtil_GetAppTitle, "AttachmentSave", "SaveAsMRUPath", "")
+        mruPath = GetSetting(YSUtil_GetAppTitle, "AttachmentSave", "SaveAsMRUPath", "")
         WriteToLog("SaveAs", "Entering SaveAs with: " + savePath)
-        WriteToLog("SaveAs", "MRU path: " + appTitle)
+        WriteToLog("SaveAs", "MRU path: " + mruPath)
 
         ' With a remembered folder, the folder part of savePath is dropped and the dialog
         ' opens in the remembered folder. For example, "C:\Temp\report.pdf" becomes FileName
         ' "report.pdf". Without a backslash, or with no remembered folder, the whole savePath
         ' is the file name.
-        If appTitle <> "" Then
+        If mruPath <> "" Then
             myCount = InStrRev(savePath, "\")
             If myCount <> 0 Then
                 myPath = Mid(savePath, 1, myCount)
                 myFileName = Microsoft.VisualBasic.Right(savePath, Len(savePath) - myCount)
                 SaveFileDialog1.FileName = myFileName
-                SaveFileDialog1.InitialDirectory = appTitle
+                SaveFileDialog1.InitialDirectory = mruPath
             Else
                 SaveFileDialog1.FileName = savePath
             End If
@@ -81,9 +81,9 @@ Friend Class frmSavePath
             splitFilePath = SaveAs
             If splitFilePath <> "" Then
                 ' The chosen file's folder becomes the starting folder for the next call.
-                appTitle = System.IO.Path.GetDirectoryName(splitFilePath)
-                WriteToLog("SaveAs", "Switching mru path to: " + appTitle)
-                SaveSetting(YSUtil_GetAppTitle(), "AttachmentSave", "SaveAsMRUPath", appTitle)
+                mruPath = System.IO.Path.GetDirectoryName(splitFilePath)
+                WriteToLog("SaveAs", "Switching mru path to: " + mruPath)
+                SaveSetting(YSUtil_GetAppTitle(), "AttachmentSave", "SaveAsMRUPath", mruPath)
             End If
         End If
         Me.Close()
