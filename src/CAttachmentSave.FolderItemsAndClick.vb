@@ -23,7 +23,7 @@ Partial Public Class CAttachmentSave
         Dim strDirtyBody As String = ""
         Dim strPath As String = ""
         Dim iLink As Integer
-        Dim NextPosition As Integer
+        Dim errLine As Integer
         Dim olE As Microsoft.Office.Interop.Outlook.Explorer
         Dim olF As Microsoft.Office.Interop.Outlook.Folder
         Dim olSel As Microsoft.Office.Interop.Outlook.Selection
@@ -42,9 +42,9 @@ Partial Public Class CAttachmentSave
                 strErrorSection = "Connect.DeletedItems_ItemAdd"
                 WriteToLog(strErrorSection, "Deleting Item...")
 
-                ' NextPosition is a progress marker, and the error handler reports its last value
+                ' errLine is a progress marker, and the error handler reports its last value
                 ' as the "line". Keep the values distinct when adding steps.
-                NextPosition = 0
+                errLine = 0
 
                 ' Get Message Format from Editor
                 Dim objEditorFormat As New CEditorFormat
@@ -54,27 +54,27 @@ Partial Public Class CAttachmentSave
                 Dim mailInfo As Object = CreateObject("SSOutlook.SSSafeMailItem")
                 mailInfo.item = item
 
-                NextPosition = 2
+                errLine = 2
 
                 ' Any format other than these three leaves strDirtyBody empty for the link scan.
                 Select Case strMessageFormat
                     Case "TEXT"
-                        NextPosition = 4
+                        errLine = 4
                         strDirtyBody = mailInfo.body
                     Case "RTF"
-                        NextPosition = 6
+                        errLine = 6
                         strDirtyBody = mailInfo.body
                     Case "HTML"
-                        NextPosition = 8
+                        errLine = 8
                         strDirtyBody = mailInfo.HTMLBody
                 End Select
 
-                NextPosition = 10
+                errLine = 10
                 WriteToLog("Connect.DeletedItems_ItemAdd", "Item: " & strMessageFormat)
 
                 Dim DeletingItem As Boolean = False
 
-                NextPosition = 11
+                errLine = 11
                 ' Without an active explorer nothing is scanned, but the batch countdown below
                 ' still runs.
                 olE = m_olApp.ActiveExplorer
@@ -88,12 +88,12 @@ Partial Public Class CAttachmentSave
                     ' takes the selection size, and the Yes/No-to-All answers of the previous
                     ' batch are cleared.
                     If m_resetNeeded = True Then
-                        NextPosition = 12
+                        errLine = 12
                         olF = olE.CurrentFolder
                         ' In a folder named "Personal Folders" nobody is asked and earlier To-All
                         ' answers are not cleared. A leftover Yes to All still deletes.
                         If olF.Name <> "Personal Folders" Then
-                            NextPosition = 13
+                            errLine = 13
                             olSel = olE.Selection
                             m_resetCount = olSel.Count
                             DeleteAsked = True
@@ -108,16 +108,16 @@ Partial Public Class CAttachmentSave
                         DeleteAsked = False
                     End If
 
-                    NextPosition = 14
+                    errLine = 14
                     ' The loop body never changes iLink or strPath, so the loop only ends when
                     ' CheckForLink returns False.
                     Do While AttachmentSaveShared.AttachmentSaveExtended.CheckForLink(strDirtyBody, iLink, strMessageFormat, strPath, DeletingItem) = True
-                        NextPosition = 16
+                        errLine = 16
                         fileFound = My.Computer.FileSystem.FileExists(strPath)
-                        NextPosition = 18
+                        errLine = 18
                         If fileFound = True Then
                             If DeleteAsked = True Then
-                                NextPosition = 20
+                                errLine = 20
                                 Dim intResponse As Integer
 
                                 ' A stored non-zero PredefinedDeleteOption takes the place of the
@@ -154,7 +154,7 @@ Partial Public Class CAttachmentSave
                                 End If
                             End If
 
-                            NextPosition = 22
+                            errLine = 22
                             ' m_yesToAllWanted also applies when nobody was asked, which carries
                             ' one answer across the rest of the batch.
                             If Response = True Or m_yesToAllWanted = True Then
@@ -179,7 +179,7 @@ Partial Public Class CAttachmentSave
 
                     Loop
                 End If
-                NextPosition = 24
+                errLine = 24
 
                 ' The countdown runs only after a To-All answer. Example: delete 3 selected mails
                 ' and answer Yes to All on the first, so m_resetCount is 3. After mail 1 it is 2
@@ -211,10 +211,10 @@ Partial Public Class CAttachmentSave
         Exit Function
 ErrorHandler:
         Dim myDescription As String = Err.Description
-        Dim msg As String = "Error occurred at line " & NextPosition.ToString & ".  Reason: " & myDescription
+        Dim msg As String = "Error occurred at line " & errLine.ToString & ".  Reason: " & myDescription
 
         YSUtil_MsgBox(msg, 0, "AttachmentSave.HandleDeletedItemsFolderAdd")
-        WriteToLog("HandleDeletedItemsFolderAdd", "Error occurred at line " & NextPosition.ToString & ".  Reason: " & myDescription)
+        WriteToLog("HandleDeletedItemsFolderAdd", "Error occurred at line " & errLine.ToString & ".  Reason: " & myDescription)
         Exit Function
 
     End Function
@@ -227,7 +227,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         HandleUserItemsFolderAdd = False              'Do not cancel event
         Dim savePath As String = ""
-        Dim NextPosition As Integer
+        Dim errLine As Integer
         Dim attachmentsFound As Boolean
 
         Dim errorSection As String
@@ -247,11 +247,11 @@ ErrorHandler:
         Call LoadSettings()
 
         If m_automaticMode = 1 Then
-            NextPosition = 2
+            errLine = 2
             errorSection = "CheckItemForAttachments"
             errorDescription = "Entering CheckItemForAttachments with subject '" & item.Subject & "'"
             Call WriteToLog(errorSection, errorDescription)
-            NextPosition = 4
+            errLine = 4
 
             Dim selectedItem As Object
             selectedItem = item
@@ -259,7 +259,7 @@ ErrorHandler:
 
             Dim olF As Microsoft.Office.Interop.Outlook.MAPIFolder
 
-            NextPosition = 14
+            errLine = 14
 
             If m_imitateOutlookFolders <> 0 Then
 
@@ -269,7 +269,7 @@ ErrorHandler:
 
                 If olF IsNot Nothing Then
 
-                    NextPosition = 22
+                    errLine = 22
 
                     Dim folderPath As String = olF.FolderPath
 
@@ -333,14 +333,14 @@ ErrorHandler:
                 olF = Nothing
             Else
 
-                NextPosition = 23
+                errLine = 23
 
                 ' Without mirroring, the root path is used as it is and is not created here.
                 savePath = m_savePath
 
             End If
 
-            NextPosition = 20
+            errLine = 20
 
             errorSection = "HandleUserItemsFolderAdd"
             errorDescription = "Save All Attachments: " & m_saveAllAttachments
@@ -390,9 +390,9 @@ ErrorHandler:
             errorDescription = "Send Delete Attachments: " & m_sendDeleteAttachments
             Call WriteToLog(errorSection, errorDescription)
 
-            NextPosition = 30
+            errLine = 30
             attachmentsFound = AttachmentSaveShared.AttachmentSaveRoutines.CheckForAttachments(selectedItem, m_saveAllAttachments, m_postProcessing, m_errorPrompt, m_addURL, m_removeAttachment, m_readWrite, savePath, False)
-            NextPosition = 38
+            errLine = 38
             errorSection = "HandleUserItemsFolderAdd"
             errorDescription = "Leaving HandleUserItemsFolderAdd"
             Call WriteToLog(errorSection, errorDescription)
@@ -403,10 +403,10 @@ ErrorHandler:
 ErrorHandler:
 
         Dim myDescription As String = Err.Description
-        Dim msg As String = "Error occurred at line " & NextPosition.ToString & ".  Reason: " & myDescription
+        Dim msg As String = "Error occurred at line " & errLine.ToString & ".  Reason: " & myDescription
 
         YSUtil_MsgBox(msg, 0, "AttachmentSave.HandleUserItemsFolderAdd")
-        WriteToLog("HandleUserItemsFolderAdd", "Error occurred at line " & NextPosition.ToString & ".  Reason: " & myDescription)
+        WriteToLog("HandleUserItemsFolderAdd", "Error occurred at line " & errLine.ToString & ".  Reason: " & myDescription)
         Exit Function
 
     End Function
@@ -420,8 +420,8 @@ ErrorHandler:
         Dim strMsg As String
         Dim errorDescription As String
         Dim errorSection As String
-        Dim NextPosition As Integer
-        NextPosition = 2
+        Dim errLine As Integer
+        errLine = 2
 
         Dim bFound As Boolean
         Dim isDemo As Boolean
@@ -432,10 +432,10 @@ ErrorHandler:
 
         m_resetNeeded = True
 
-        NextPosition = 4
+        errLine = 4
         LoadSettings()
 
-        NextPosition = 6
+        errLine = 6
         Cursor.Current = Cursors.WaitCursor
 
         ' The shared counters are cleared before the loop because the summary below reads their
@@ -451,11 +451,11 @@ ErrorHandler:
 
         Dim olF As Microsoft.Office.Interop.Outlook.MAPIFolder
         Dim savePath As String
-        NextPosition = 14
+        errLine = 14
         If m_imitateOutlookFolders <> 0 Then
 
             olF = olE.CurrentFolder
-            NextPosition = 22
+            errLine = 22
 
             Dim folderPath As String = olF.FolderPath
             errorSection = "AttachmentSaveButton"
@@ -509,12 +509,12 @@ ErrorHandler:
             olF = Nothing
         Else
 
-            NextPosition = 23
+            errLine = 23
 
             savePath = m_savePath
 
         End If
-        NextPosition = 20
+        errLine = 20
 
         errorSection = "AttachmentSaveButton"
         errorDescription = "Save All Attachments: " & m_saveAllAttachments
@@ -567,19 +567,19 @@ ErrorHandler:
         ' ButtonClicked is "1" during the manual run and goes back to "0" after the summary
         ' message.
         SaveSetting(YSUtil_GetAppTitle(), "AttachmentSave", "ButtonClicked", "1")
-        NextPosition = 30
+        errLine = 30
 
         Dim oExpSelection As Microsoft.Office.Interop.Outlook.Selection
         oExpSelection = olE.Selection
         Dim iCurrent As Integer
         Dim olItem As Object
-        NextPosition = 32
+        errLine = 32
         ' Counting down keeps the lower indexes unaffected if an item drops out of the selection
         ' during processing.
         For iCurrent = oExpSelection.Count To 1 Step -1
-            NextPosition = 34
+            errLine = 34
             olItem = oExpSelection(iCurrent)
-            NextPosition = 36
+            errLine = 36
 
             bFound = AttachmentSaveShared.AttachmentSaveRoutines.CheckForAttachments(olItem, m_saveAllAttachments, m_postProcessing, m_errorPrompt, m_addURL, m_removeAttachment, m_readWrite, savePath, False)
 
@@ -587,7 +587,7 @@ ErrorHandler:
                 m_demoCount += 1
             End If
             olItem = Nothing
-            NextPosition = 38
+            errLine = 38
         Next
         Dim AttachmentsSaved As Integer
 
@@ -638,9 +638,9 @@ ErrorHandler:
         ' The cursor is restored here too, because an error skips the normal reset at the end.
         Cursor.Current = Cursors.Default
         SaveSetting(YSUtil_GetAppTitle(), "AttachmentSave", "OptionalRenameWanted", "0")
-        Dim msg As String = "Error occurred on line: " & NextPosition.ToString & "; Reason: " & Err.Description
+        Dim msg As String = "Error occurred on line: " & errLine.ToString & "; Reason: " & Err.Description
         YSUtil_MsgBox(msg, 0, "AttachmentSave.AttachmentSaveButton")
-        WriteToLog("AttachmentSaveButton", "Error on Line: " & NextPosition.ToString & " : " & Err.Description)
+        WriteToLog("AttachmentSaveButton", "Error on Line: " & errLine.ToString & " : " & Err.Description)
 
         Exit Sub
     End Sub

@@ -23,7 +23,7 @@ Partial Public Class CAttachmentSave
         Dim currentEditorFormat As String
         Dim olItemBody As String
         Dim olItemBodyHTML As String
-        Dim startPosStart As Integer
+        Dim errLine As Integer
         Dim startPos As Integer
         Dim urlText As String
         Dim useNewHighlight As Boolean
@@ -33,12 +33,12 @@ Partial Public Class CAttachmentSave
         Dim version As String
         Dim attachmentDisplayName, attachmentFileName As String
 
-        startPosStart = 2
+        errLine = 2
         olItemBody = ""
         urlText = ""
         olItemBodyHTML = ""
 
-        startPosStart = 4
+        errLine = 4
         Dim objEditorFormat As CEditorFormat = New CEditorFormat
         currentEditorFormat = objEditorFormat.GetEditorFormat(olItem)
         objEditorFormat = Nothing
@@ -50,44 +50,44 @@ Partial Public Class CAttachmentSave
         'attachments in HTML items as type 6.  Could loop through
         'the attachments, test type, get fileName, then delete paperclip.
 
-        startPosStart = 6
-        startPosStart = 14
+        errLine = 6
+        errLine = 14
         oAttachments = olItem.Attachments
 
         Dim attachmentCount As Integer
-        startPosStart = 16
+        errLine = 16
         attachmentCount = oAttachments.Count
         ' Walk the collection from the last index down to 1, because Delete shifts the 1-based
         ' indexes of later attachments and a forward loop would skip the one after each deleted
         ' paperclip.
         For i = attachmentCount To 1 Step -1
-            startPosStart = 18
+            errLine = 18
             oAttachment = oAttachments.Item(i)
 
-            startPosStart = 200
+            errLine = 200
             WriteToLog("ReplaceLinksWithAttachments", "attachment.Type: " & oAttachment.Type)
-            startPosStart = 206
+            errLine = 206
             attachmentDisplayName = oAttachment.DisplayName
-            startPosStart = 208
+            errLine = 208
             ' FileName is never read for an OLE attachment in an RTF item, so the paperclip test
             ' below then rests only on the display name.
             If oAttachment.Type = Outlook.OlAttachmentType.olOLE AndAlso _
                              currentEditorFormat = "RTF" Then
                 attachmentFileName = ""
             Else
-                startPosStart = 210
+                errLine = 210
                 attachmentFileName = oAttachment.FileName
             End If
 
 
-            startPosStart = 202
+            errLine = 202
             WriteToLog("ReplaceLinksWithAttachments", "attachment.DisplayName: " & attachmentDisplayName)
-            startPosStart = 204
+            errLine = 204
             WriteToLog("ReplaceLinksWithAttachments", "attachment.FileName: " & attachmentFileName)
 
             ' Both the placeholder display name and the icon file name mark a paperclip this
             ' add-in left behind, and either one is enough to delete it.
-            startPosStart = 20
+            errLine = 20
             'Is this a FAKE attachment - aka PAPERCLIP (for forwarded/replied email)
             If (attachmentDisplayName = "Paperclip retained by Attachment Save" Or _
                 attachmentFileName = "Paperclip.ico") Then
@@ -100,7 +100,7 @@ Partial Public Class CAttachmentSave
 
         oAttachments = Nothing
 
-        startPosStart = 22
+        errLine = 22
         'ignore any errors
         On Error Resume Next
         ' Errors from this save are discarded, so a failed save does not abort the link pass. The
@@ -112,21 +112,21 @@ Partial Public Class CAttachmentSave
 
         Select Case currentEditorFormat
             Case "TEXT"
-                startPosStart = 26
+                errLine = 26
                 olItemBody = olItem.Body
             Case "RTF"
-                startPosStart = 28
+                errLine = 28
                 ' In RTF mode links are searched in the plain Body, while the RTFBody is what gets
                 ' erased below.
                 olItemBody = olItem.Body '.RTFBody
             Case "HTML"
-                startPosStart = 30
+                errLine = 30
                 olItemBody = olItem.HTMLBody
                 olItemBodyHTML = olItem.HTMLBody
         End Select
 
 
-        startPosStart = 32
+        errLine = 32
         startPos = 1
 
 
@@ -144,11 +144,11 @@ Partial Public Class CAttachmentSave
         While CheckForLink(olItemBody, startPos, currentEditorFormat, urlText _
            , useNewHighlight)
 
-            startPosStart = 34
+            errLine = 34
 
             bLinkReplaced = TestAttachmentLink(olItem, urlText)
 
-            startPosStart = 36
+            errLine = 36
 
             If bLinkReplaced Then
                 olItem.Save()
@@ -199,17 +199,17 @@ Partial Public Class CAttachmentSave
 
             End If
 
-            startPosStart = 38
+            errLine = 38
         End While
 
         ReplaceLinksWithAttachments = True
         Exit Function
-' Shows the last startPosStart checkpoint reached. The function then returns False, because the
+' Shows the last errLine checkpoint reached. The function then returns False, because the
 ' result was never set.
 PROC_ERR:
         Dim msg As String
         Dim response As MsgBoxResult
-        msg = "Error occurred at line " & startPosStart & ".  " _
+        msg = "Error occurred at line " & errLine & ".  " _
                 & "Reason: " & Err.Description
         response = MsgBoxResult.Ok
         YSUtil_MsgBox(msg, response, "AttachmentSave.ReplaceLinksWithAttachments")
@@ -232,7 +232,7 @@ PROC_ERR:
         Dim currentEditorFormat As String
         Dim olItemBody As String
         Dim olItemBodyHTML As String
-        Dim startPosStart As Integer
+        Dim errLine As Integer
         Dim startPos As Integer
         Dim urlText As String
         Dim shortFileName As String
@@ -240,12 +240,12 @@ PROC_ERR:
         Dim version As String
         Dim useNewHighlight As Boolean
 
-        startPosStart = 2
+        errLine = 2
         olItemBody = ""
         urlText = ""
         olItemBodyHTML = ""
 
-        startPosStart = 4
+        errLine = 4
         Dim objEditorFormat As CEditorFormat = New CEditorFormat
         currentEditorFormat = objEditorFormat.GetEditorFormat(olItem)
         objEditorFormat = Nothing
@@ -254,7 +254,7 @@ PROC_ERR:
                    "): " & Len(olItem.body))
 
 
-        startPosStart = 6
+        errLine = 6
         'ignore any errors
         On Error Resume Next
         olItem.Save()
@@ -264,18 +264,18 @@ PROC_ERR:
 
         Select Case currentEditorFormat
             Case "TEXT"
-                startPosStart = 26
+                errLine = 26
                 olItemBody = olItem.body
             Case "RTF"
-                startPosStart = 28
+                errLine = 28
                 olItemBody = olItem.body
             Case "HTML"
-                startPosStart = 30
+                errLine = 30
                 olItemBody = olItem.HTMLBody
                 olItemBodyHTML = olItem.HTMLBody
         End Select
 
-        startPosStart = 8
+        errLine = 8
         startPos = 1
         bForceSave = False
 
@@ -333,7 +333,7 @@ PROC_ERR:
                 bForceSave = True
             End If
 
-            startPosStart = 38
+            errLine = 38
         End While
 
         If bForceSave Then
@@ -346,7 +346,7 @@ PROC_ERR:
 PROC_ERR:
         Dim msg As String
         Dim response As MsgBoxResult
-        msg = "Error occurred at line " & startPosStart & ".  " _
+        msg = "Error occurred at line " & errLine & ".  " _
                 & "Reason: " & Err.Description
         response = MsgBoxResult.Ok
         YSUtil_MsgBox(msg, response, "AttachmentSave.JustEraseLinks")
