@@ -11,7 +11,7 @@ Partial Public Class CAttachmentSave
 	'	Assign the specified PostItem to the next available CUIA slot
 	'------------------------------------------------------------------------
 	Private Function MapPostItem(ByRef olInsp As Outlook.Inspector) As Boolean
-		' Any failure, including a CurrentItem that is not a PostItem and makes CType throw, jumps
+		' Any failure, including a CurrentItem that is not a PostItem and makes the assignment throw, jumps
 		' to EH. EH shows a message box and returns False.
 		On Error GoTo EH
 		Dim fOK As Boolean = False
@@ -20,25 +20,25 @@ Partial Public Class CAttachmentSave
 		' 3 is Nothing, the item goes into slot 3. If all ten are held, no branch runs and the
 		' item is not tracked.
 		If m_olPostItem1 Is Nothing Then
-			m_olPostItem1 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem1 = olInsp.CurrentItem
 		ElseIf m_olPostItem2 Is Nothing Then
-			m_olPostItem2 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem2 = olInsp.CurrentItem
 		ElseIf m_olPostItem3 Is Nothing Then
-			m_olPostItem3 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem3 = olInsp.CurrentItem
 		ElseIf m_olPostItem4 Is Nothing Then
-			m_olPostItem4 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem4 = olInsp.CurrentItem
 		ElseIf m_olPostItem5 Is Nothing Then
-			m_olPostItem5 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem5 = olInsp.CurrentItem
 		ElseIf m_olPostItem6 Is Nothing Then
-			m_olPostItem6 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem6 = olInsp.CurrentItem
 		ElseIf m_olPostItem7 Is Nothing Then
-			m_olPostItem7 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem7 = olInsp.CurrentItem
 		ElseIf m_olPostItem8 Is Nothing Then
-			m_olPostItem8 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem8 = olInsp.CurrentItem
 		ElseIf m_olPostItem9 Is Nothing Then
-			m_olPostItem9 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem9 = olInsp.CurrentItem
 		ElseIf m_olPostItem10 Is Nothing Then
-			m_olPostItem10 = CType(olInsp.CurrentItem, Outlook.PostItem)
+			m_olPostItem10 = olInsp.CurrentItem
 		End If
 
 		' The function returns True whether or not a slot was free, so True does not mean the item
@@ -56,7 +56,7 @@ EH:
 	'	Assign the specified MeetingItem to the next available CUIA slot
 	'------------------------------------------------------------------------
 	Private Function MapMeetingItem(ByRef olInsp As Outlook.Inspector) As Boolean
-		' A CurrentItem that is not a MeetingItem makes CType throw and lands in EH, which returns
+		' A CurrentItem that is not a MeetingItem makes the assignment throw and lands in EH, which returns
 		' False.
 		On Error GoTo EH
 		Dim fOK As Boolean = False
@@ -64,25 +64,25 @@ EH:
 		' First-free-slot search. When all ten are full, the item is dropped and the function
 		' still returns True.
 		If m_olMeetingItem1 Is Nothing Then
-			m_olMeetingItem1 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem1 = olInsp.CurrentItem
 		ElseIf m_olMeetingItem2 Is Nothing Then
-			m_olMeetingItem2 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem2 = olInsp.CurrentItem
 		ElseIf m_olMeetingItem3 Is Nothing Then
-			m_olMeetingItem3 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem3 = olInsp.CurrentItem
 		ElseIf m_olMeetingItem4 Is Nothing Then
-			m_olMeetingItem4 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem4 = olInsp.CurrentItem
 		ElseIf m_olMeetingItem5 Is Nothing Then
-			m_olMeetingItem5 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem5 = olInsp.CurrentItem
 		ElseIf m_olMeetingItem6 Is Nothing Then
-			m_olMeetingItem6 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem6 = olInsp.CurrentItem
 		ElseIf m_olMeetingItem7 Is Nothing Then
-			m_olMeetingItem7 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem7 = olInsp.CurrentItem
 		ElseIf m_olMeetingItem8 Is Nothing Then
-			m_olMeetingItem8 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem8 = olInsp.CurrentItem
 		ElseIf m_olMeetingItem9 Is Nothing Then
-			m_olMeetingItem9 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem9 = olInsp.CurrentItem
 		ElseIf m_olMeetingItem10 Is Nothing Then
-			m_olMeetingItem10 = CType(olInsp.CurrentItem, Outlook.MeetingItem)
+			m_olMeetingItem10 = olInsp.CurrentItem
 		End If
 
 		Return True
@@ -97,7 +97,7 @@ EH:
 	'	Assign the specified ReportItem to the next available CUIA slot
 	'------------------------------------------------------------------------
 	Private Function MapReportItem(ByRef olInsp As Outlook.Inspector) As Boolean
-		' A CurrentItem that is not a ReportItem makes CType throw and lands in EH, which returns
+		' A CurrentItem that is not a ReportItem makes the assignment throw and lands in EH, which returns
 		' False.
 		On Error GoTo EH
 		Dim fOK As Boolean = False
@@ -105,25 +105,25 @@ EH:
 		' First-free-slot search. When all ten are full, the item is dropped and the function
 		' still returns True.
 		If m_olReportItem1 Is Nothing Then
-			m_olReportItem1 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem1 = olInsp.CurrentItem
 		ElseIf m_olReportItem2 Is Nothing Then
-			m_olReportItem2 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem2 = olInsp.CurrentItem
 		ElseIf m_olReportItem3 Is Nothing Then
-			m_olReportItem3 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem3 = olInsp.CurrentItem
 		ElseIf m_olReportItem4 Is Nothing Then
-			m_olReportItem4 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem4 = olInsp.CurrentItem
 		ElseIf m_olReportItem5 Is Nothing Then
-			m_olReportItem5 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem5 = olInsp.CurrentItem
 		ElseIf m_olReportItem6 Is Nothing Then
-			m_olReportItem6 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem6 = olInsp.CurrentItem
 		ElseIf m_olReportItem7 Is Nothing Then
-			m_olReportItem7 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem7 = olInsp.CurrentItem
 		ElseIf m_olReportItem8 Is Nothing Then
-			m_olReportItem8 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem8 = olInsp.CurrentItem
 		ElseIf m_olReportItem9 Is Nothing Then
-			m_olReportItem9 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem9 = olInsp.CurrentItem
 		ElseIf m_olReportItem10 Is Nothing Then
-			m_olReportItem10 = CType(olInsp.CurrentItem, Outlook.ReportItem)
+			m_olReportItem10 = olInsp.CurrentItem
 		End If
 
 		Return True

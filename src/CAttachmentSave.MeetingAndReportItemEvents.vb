@@ -29,8 +29,8 @@ Partial Public Class CAttachmentSave
         olItem = m_olMeetingItem1
         result = CloseItem(olItem)
         ' The field is read back from olItem rather than left as it was, so it holds whatever
-        ' olItem holds after the call. CType throws if that is neither Nothing nor a MeetingItem.
-        m_olMeetingItem1 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        ' olItem holds after the call. The assignment throws if that is neither Nothing nor a MeetingItem.
+        m_olMeetingItem1 = olItem
         If result <> 1 Then
             ' Clearing the WithEvents field unhooks this slot's handlers and frees the slot for
             ' another item.
@@ -55,7 +55,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olMeetingItem2
         result = CloseItem(olItem)
-        m_olMeetingItem2 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        m_olMeetingItem2 = olItem
         If result <> 1 Then
             m_olMeetingItem2 = Nothing
         End If
@@ -74,7 +74,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olMeetingItem3
         result = CloseItem(olItem)
-        m_olMeetingItem3 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        m_olMeetingItem3 = olItem
         If result <> 1 Then
             m_olMeetingItem3 = Nothing
         End If
@@ -93,7 +93,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olMeetingItem4
         result = CloseItem(olItem)
-        m_olMeetingItem4 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        m_olMeetingItem4 = olItem
         If result <> 1 Then
             m_olMeetingItem4 = Nothing
         End If
@@ -112,7 +112,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olMeetingItem5
         result = CloseItem(olItem)
-        m_olMeetingItem5 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        m_olMeetingItem5 = olItem
         If result <> 1 Then
             m_olMeetingItem5 = Nothing
         End If
@@ -131,7 +131,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olMeetingItem6
         result = CloseItem(olItem)
-        m_olMeetingItem6 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        m_olMeetingItem6 = olItem
         If result <> 1 Then
             m_olMeetingItem6 = Nothing
         End If
@@ -150,7 +150,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olMeetingItem7
         result = CloseItem(olItem)
-        m_olMeetingItem7 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        m_olMeetingItem7 = olItem
         If result <> 1 Then
             m_olMeetingItem7 = Nothing
         End If
@@ -169,7 +169,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olMeetingItem8
         result = CloseItem(olItem)
-        m_olMeetingItem8 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        m_olMeetingItem8 = olItem
         If result <> 1 Then
             m_olMeetingItem8 = Nothing
         End If
@@ -188,7 +188,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olMeetingItem9
         result = CloseItem(olItem)
-        m_olMeetingItem9 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        m_olMeetingItem9 = olItem
         If result <> 1 Then
             m_olMeetingItem9 = Nothing
         End If
@@ -207,7 +207,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olMeetingItem10
         result = CloseItem(olItem)
-        m_olMeetingItem10 = CType(olItem, Microsoft.Office.Interop.Outlook.MeetingItem)
+        m_olMeetingItem10 = olItem
         If result <> 1 Then
             m_olMeetingItem10 = Nothing
         End If
@@ -494,7 +494,7 @@ Partial Public Class CAttachmentSave
         result = CloseItem(olItem)
         ' The cast back requires olItem to be Nothing or a ReportItem after CloseItem; anything
         ' else throws here.
-        m_olReportItem1 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem1 = olItem
         If result <> 1 Then
             m_olReportItem1 = Nothing
         End If
@@ -513,7 +513,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olReportItem2
         result = CloseItem(olItem)
-        m_olReportItem2 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem2 = olItem
         If result <> 1 Then
             m_olReportItem2 = Nothing
         End If
@@ -532,7 +532,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olReportItem3
         result = CloseItem(olItem)
-        m_olReportItem3 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem3 = olItem
         If result <> 1 Then
             m_olReportItem3 = Nothing
         End If
@@ -551,7 +551,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olReportItem4
         result = CloseItem(olItem)
-        m_olReportItem4 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem4 = olItem
         If result <> 1 Then
             m_olReportItem4 = Nothing
         End If
@@ -570,7 +570,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olReportItem5
         result = CloseItem(olItem)
-        m_olReportItem5 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem5 = olItem
         If result <> 1 Then
             m_olReportItem5 = Nothing
         End If
@@ -589,7 +589,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olReportItem6
         result = CloseItem(olItem)
-        m_olReportItem6 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem6 = olItem
         If result <> 1 Then
             m_olReportItem6 = Nothing
         End If
@@ -608,7 +608,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olReportItem7
         result = CloseItem(olItem)
-        m_olReportItem7 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem7 = olItem
         If result <> 1 Then
             m_olReportItem7 = Nothing
         End If
@@ -627,7 +627,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olReportItem8
         result = CloseItem(olItem)
-        m_olReportItem8 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem8 = olItem
         If result <> 1 Then
             m_olReportItem8 = Nothing
         End If
@@ -646,7 +646,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olReportItem9
         result = CloseItem(olItem)
-        m_olReportItem9 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem9 = olItem
         If result <> 1 Then
             m_olReportItem9 = Nothing
         End If
@@ -665,7 +665,7 @@ Partial Public Class CAttachmentSave
         Dim result As Int32
         olItem = m_olReportItem10
         result = CloseItem(olItem)
-        m_olReportItem10 = CType(olItem, Microsoft.Office.Interop.Outlook.ReportItem)
+        m_olReportItem10 = olItem
         If result <> 1 Then
             m_olReportItem10 = Nothing
         End If

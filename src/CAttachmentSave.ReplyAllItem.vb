@@ -50,22 +50,22 @@ Partial Public Class CAttachmentSave
             ' Index 0 creates no reply. The open item itself loses its links, and Save writes that
             ' change back to the stored item.
             If tmpType = "MailItem" Then
-                Dim tmpMail As Outlook.MailItem = CType(tmpItem, Outlook.MailItem)
+                Dim tmpMail As Outlook.MailItem = tmpItem
                 JustEraseLinks(tmpMail)
                 tmpMail.Save()
                 tmpMail = Nothing
             ElseIf tmpType = "PostItem" Then
-                Dim tmpPost As Outlook.PostItem = CType(tmpItem, Outlook.PostItem)
+                Dim tmpPost As Outlook.PostItem = tmpItem
                 JustEraseLinks(tmpPost)
                 tmpPost.Save()
                 tmpPost = Nothing
             ElseIf tmpType = "MeetingItem" Then
-                Dim tmpMeet As Outlook.MeetingItem = CType(tmpItem, Outlook.MeetingItem)
+                Dim tmpMeet As Outlook.MeetingItem = tmpItem
                 JustEraseLinks(tmpMeet)
                 tmpMeet.Save()
                 tmpMeet = Nothing
             ElseIf tmpType = "ReportItem" Then
-                Dim tmpReport As Outlook.ReportItem = CType(tmpItem, Outlook.ReportItem)
+                Dim tmpReport As Outlook.ReportItem = tmpItem
                 JustEraseLinks(tmpReport)
                 tmpReport.Save()
                 tmpReport = Nothing
