@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports ElnetoShared
-Imports ElnetoShared.Elneto_Util
 Imports ElnetoShared.CYSUtil
 Imports ElnetoShared.CEditorFormat
 Imports ElnetoInterfaceEngine

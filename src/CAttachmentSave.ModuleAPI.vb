@@ -2,12 +2,8 @@ Imports System.Collections.ObjectModel
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.Outlook
 Imports HookLibrary
-Imports AttachmentSave.CAttachmentSaveUtil
 Imports AttachmentSave.AttachmentSaveShared.AttachmentSaveRoutines
-Imports ElnetoShared.Utils
-Imports ElnetoShared.Utils.ComutilsClass
 Imports ElnetoInterfaceEngine
-Imports ElnetoInterfaceEngine.EventSelectors
 Imports ElnetoShared.CYSUtil
 Imports ElnetoShared
 

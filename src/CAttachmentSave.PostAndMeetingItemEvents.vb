@@ -6,8 +6,6 @@ Imports System.Windows.Forms
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
 Imports Microsoft.Win32
-Imports ElnetoHook
-Imports ElnetoStringsLocalized = ccc.ElnetoStringsLocalizer
 
 Partial Public Class CAttachmentSave
 
